@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Globalization
 Imports System.IO
 Imports System.Runtime.InteropServices
-Friend Module App
+Friend Module modGlobal
   Private _ConversionOptions As New Options
 
   Public Property Options() As Options
@@ -21,7 +21,7 @@ Friend Module App
   End Enum
 
 
-  <DllImport("coredll.dll", EntryPoint:="SHGetSpecialFolderPath")> _
+  <DllImport("coredll.dll", EntryPoint:="SHGetSpecialFolderPath", CharSet:=CharSet.Unicode)> _
   Private Function SHGetSpecialFolderPath(ByVal hwndOwner As Integer, ByVal lpszPath As String, ByVal nFolder As SpecialFolder, ByVal fCreate As Boolean) As Boolean
   End Function
 
@@ -513,7 +513,7 @@ Friend Module App
     ''' </summary>
     Public Shared ReadOnly APP_NAME As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().Name
     Public Shared ReadOnly LANG As String = System.Globalization.CultureInfo.CurrentCulture.ToString()
-    Public Shared ReadOnly STARTUP_PATH As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
+    Public Shared ReadOnly STARTUP_PATH As String = System.IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath)
     ''' <summary>
     ''' The help file path is fixed under \Windows, not under STARTUP_PATH.
     ''' </summary>
@@ -523,8 +523,8 @@ Friend Module App
 
     Public Shared ReadOnly CALCONVERT_CATEGORY_EXTENSION As String = ".ccc"
 
-    Public Shared ReadOnly MY_DOCUMENTS_APP_FOLDER As String = App.GetSpecialFolder_MyDocuments() & "\" & APP_NAME
-    Public Shared ReadOnly REG_FILE As String = STARTUP_PATH & "\" & APP_NAME & ".reg"
+    Public Shared ReadOnly MY_DOCUMENTS_APP_FOLDER As String = System.IO.Path.Combine(GetSpecialFolder_MyDocuments(), APP_NAME)
+    Public Shared ReadOnly REG_FILE As String = System.IO.Path.Combine(STARTUP_PATH, APP_NAME & ".reg")
 
 
     Public Const LISTVIEW_VALUE_MAX_CHARS As Integer = 11 'HP has at least 10 chars for ListView

@@ -62,7 +62,7 @@ Public Class Config
     Private static_categories As Categories
     Private static_memories() As String = New String(7) {} '8 memories
     Private static_ViewColumnWidths() As String = New String(2) {} 'Memory Window column widths
-    Private Shared ConfigFile As String = String.Concat([Const].STARTUP_PATH, "\", [Const].APP_NAME, ".config")
+    Private Shared ConfigFile As String = System.IO.Path.Combine([Const].STARTUP_PATH, [Const].APP_NAME & ".config")
 
     Public Sub New()
 
@@ -134,10 +134,10 @@ Public Class Config
                                 Options.DecimalPlaces = Integer.Parse(xmlread.Value)
                                 xmlread.MoveToNextAttribute()
                                 xmlread.ReadAttributeValue()
-                                Options.NumberFormatMode = CType([Enum].ToObject(GetType(NumberFormat), Integer.Parse(xmlread.Value)), NumberFormat)
+                                Options.ResultFormat = CType([Enum].ToObject(GetType(ResultFormat), Integer.Parse(xmlread.Value)), ResultFormat)
                                 xmlread.MoveToNextAttribute()
                                 xmlread.ReadAttributeValue()
-                                Options.AngleFormatMode = CType([Enum].ToObject(GetType(AngleFormat), Integer.Parse(xmlread.Value)), AngleFormat)
+                                Options.AngleFormat = CType([Enum].ToObject(GetType(AngleFormat), Integer.Parse(xmlread.Value)), AngleFormat)
                                 xmlread.MoveToNextAttribute()
                                 xmlread.ReadAttributeValue()
                                 Options.CurrencyCat = xmlread.Value
@@ -188,8 +188,8 @@ Public Class Config
             .Write("<options ")
             .Write("layout=""" & Options.LayoutFile & """ ")
             .Write("dp=""" & Options.DecimalPlaces & """ ")
-            .Write("numberFormat=""" & Options.NumberFormatMode & """ ")
-            .Write("angleFormat=""" & Options.AngleFormatMode & """ ")
+            .Write("numberFormat=""" & Options.ResultFormat & """ ")
+            .Write("angleFormat=""" & Options.AngleFormat & """ ")
             .WriteLine("currency=""" & Options.CurrencyCat & """ ")
             .WriteLine("memory=""" & memories & """ ")
             .WriteLine("unitsViewColumnWidths=""" & unitsViewColumnWidths & """/>")

@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 ''' <summary>
 ''' Synthesizes keyboard input on Windows CE through coredll.
 ''' </summary>
-Friend Module WinCEKeyboard
+Friend Module KeyboardEx
     'These flags are used when
     '(a)Determining the state of the current key and
     '(b)Sending a keystroke

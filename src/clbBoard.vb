@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 
 'This module is for handling clbay board data.
 'Probably this functionality will be built into the framework in the future.
-Friend Module clbBoard
+Friend Module ClipboardEx
 
     'Flags for SendMessage documented in MSDN - select Platform SDK
     Private Const WM_CUT As Integer = &H300

@@ -334,8 +334,8 @@ Public Class frmMain
 
         ' Set up window for required actions
         If mnuItem.Text.Chars(0) = "E" Then
-            frmCategory.txbName.Text = category.Name
-            frmCategory.txbInformation.Text = category.Information
+            frmCategory.tbxName.Text = category.Name
+            frmCategory.tbxInformation.Text = category.Information
         Else
             ' Add action
             If Not CheckEDTimeUnit() Then Exit Sub
@@ -352,13 +352,13 @@ Public Class frmMain
             Dim intIndex As Integer
 
             If frmCategory.ActionType = CALConvert.frmCategory.Action.Edit Then
-                If frmCategory.txbName.Text <> frmCategory.OriginalName Then
+                If frmCategory.tbxName.Text <> frmCategory.OriginalName Then
                     strSelectedUnit = ""
                     If m_lvwUnits.SelectedIndices.Count = 1 Then strSelectedUnit = m_lvwUnits.Items(m_lvwUnits.SelectedIndices(0)).SubItems(1).Text
                     m_cbxCategories.Items.Clear()
                     For intLoop = 0 To m_categories.Count - 1
                         m_cbxCategories.Items.Add(m_categories(intLoop).Name)
-                        If m_categories(intLoop).Name = frmCategory.txbName.Text Then
+                        If m_categories(intLoop).Name = frmCategory.tbxName.Text Then
                             ' If no name matches, intIndex stays 0 and the first category is
                             ' selected.
                             intIndex = intLoop
@@ -375,7 +375,7 @@ Public Class frmMain
                 m_cbxCategories.Items.Clear()
                 For intLoop = 0 To m_categories.Count - 1
                     m_cbxCategories.Items.Add(m_categories(intLoop).Name)
-                    If m_categories(intLoop).Name = frmCategory.txbName.Text Then
+                    If m_categories(intLoop).Name = frmCategory.tbxName.Text Then
                         intIndex = intLoop
                     End If
                 Next
@@ -435,6 +435,7 @@ Public Class frmMain
                     ' Both No and Cancel abort the import.
                     If MsgBox(ctgNew.Name & " already exists. Do you want to replace the category?", _
                                MsgBoxStyle.Question Or MsgBoxStyle.YesNoCancel) <> MsgBoxResult.Yes Then Exit Sub
+                    m_categories.RemoveAt(m_categories.IndexOf(ctgNew.Name))
                 End If
 
                 m_categories.Add(ctgNew)
@@ -488,12 +489,12 @@ Public Class frmMain
         ' Upper-cased so a layout path differing only in case does not reload the layout.
         Dim layoutFile As String = Options.LayoutFile.ToUpper
         angleFormat = Options.AngleFormat
-        Dim sort As UnitsSort = Options.Sort
+        Dim sort As UnitSortField = Options.Sort
 
         frmOptions.ShowDialog()
 
         ' Choosing the default layout clears any stored layout file.
-        If Not frmOptions.rbnLayoutDefault.Checked AndAlso Options.LayoutFile <> "" Then Options.LayoutFile = ""
+        If Not frmOptions.ckbUseLayoutFile.Checked AndAlso Options.LayoutFile <> "" Then Options.LayoutFile = ""
 
         If layoutFile <> Options.LayoutFile.ToUpper Then
             ' Dispose of current layout
@@ -536,7 +537,7 @@ Public Class frmMain
         ' If angle format changed just update angle format
         If angleFormat <> Options.AngleFormat Then
             m_infoBar.AngleFormat = Options.AngleFormat
-            m_calc.AngleFormat = Options.AngleFormat
+            m_calc.AngleType = Options.AngleFormat
 
             ' Re-evaluates a displayed trig expression under the new angle format.
             AngleFormatCheck()
@@ -649,17 +650,17 @@ Public Class frmMain
 
         ' If we have old legacy files in the exe directory then move
         ' or delete them so that we don't leave junk on the system
-        If System.IO.File.Exists([Const].STARTUP_PATH & "\" & _4F_DEF_FILE) Then
+        If System.IO.File.Exists(Path.Combine([Const].STARTUP_PATH, _4F_DEF_FILE)) Then
             If Not Directory.Exists([Const].MY_DOCUMENTS_APP_FOLDER) Then Directory.CreateDirectory([Const].MY_DOCUMENTS_APP_FOLDER)
-            If Not System.IO.File.Exists([Const].MY_DOCUMENTS_APP_FOLDER & "\" & _4F_DEF_FILE) Then
-                System.IO.File.Move([Const].STARTUP_PATH & "\" & _4F_DEF_FILE, [Const].MY_DOCUMENTS_APP_FOLDER & "\" & _4F_DEF_FILE)
+            If Not System.IO.File.Exists(Path.Combine([Const].MY_DOCUMENTS_APP_FOLDER, _4F_DEF_FILE)) Then
+                System.IO.File.Move(Path.Combine([Const].STARTUP_PATH, _4F_DEF_FILE), Path.Combine([Const].MY_DOCUMENTS_APP_FOLDER, _4F_DEF_FILE))
             Else
-                System.IO.File.Delete([Const].STARTUP_PATH & "\" & _4F_DEF_FILE)
+                System.IO.File.Delete(Path.Combine([Const].STARTUP_PATH, _4F_DEF_FILE))
             End If
-            If Not System.IO.File.Exists([Const].MY_DOCUMENTS_APP_FOLDER & "\HL-820V.txt") Then
-                System.IO.File.Move([Const].STARTUP_PATH & "\HL-820V.txt", [Const].MY_DOCUMENTS_APP_FOLDER & "\HL-820V.txt")
+            If Not System.IO.File.Exists(Path.Combine([Const].MY_DOCUMENTS_APP_FOLDER, "HL-820V.txt")) Then
+                System.IO.File.Move(Path.Combine([Const].STARTUP_PATH, "HL-820V.txt"), Path.Combine([Const].MY_DOCUMENTS_APP_FOLDER, "HL-820V.txt"))
             Else
-                System.IO.File.Delete([Const].STARTUP_PATH & "\HL-820V.txt")
+                System.IO.File.Delete(Path.Combine([Const].STARTUP_PATH, "HL-820V.txt"))
             End If
         End If
 
@@ -673,7 +674,7 @@ Public Class frmMain
                 Dim bBuffer(99) As Byte
                 streamRegFile.Read(bBuffer, 0, Convert.ToInt32(streamRegFile.Length))
                 bBuffer = RC4Crypto.Decrypt(bBuffer)
-                With New RegistrationKey
+                With New IBANChecker
                     ' The key text is read as the last 20 bytes, from offset 80, as ASCII.
                     If .IsValid(System.Text.Encoding.ASCII.GetString(bBuffer, 80, 20)) Then BFR = 488
                 End With
@@ -746,6 +747,10 @@ Public Class frmMain
 
         ' Load the options
         cfg.LoadOptions()
+
+        ' Hand the saved angle format on to the calculator and the info bar
+        m_calc.AngleType = Options.AngleFormat
+        m_infoBar.AngleFormat = Options.AngleFormat
 
         ' If layout not default then needs to be loaded from disk.
         Dim layout As CALConvert.Layout = New CALConvert.Layout
@@ -1022,7 +1027,7 @@ Public Class frmMain
         m_lvwUnits.SortColumn = e.Column
 
         ' Sort the units according to the clicked column
-        m_categories(m_cbxCategories.SelectedIndex).Sort(m_lvwUnits.ColumnSortAscending, e.Column)
+        m_categories(m_cbxCategories.SelectedIndex).SortUnits(m_lvwUnits.ColumnSortAscending, e.Column)
 
         ' Refill the units view
         PopulateUnitsView()
@@ -1096,8 +1101,8 @@ Public Class frmMain
         If m_tbxDisplay.Focus Then
             Select Case e.KeyCode
                 Case Windows.Forms.Keys.Enter
-                    ' Marked handled so the TextBox does not process Enter itself.
-                    e.Handled = True
+                    ' Marked handled, and its key press suppressed, so the TextBox does not process Enter itself.
+                    e.SuppressKeyPress = True
                     DisplayInput("[ENTER]")
                 Case Else
                     If e.Control AndAlso e.KeyCode = Windows.Forms.Keys.Q Then
@@ -1169,7 +1174,7 @@ Public Class frmMain
             .UpdateUnits(intIndex, dblValue)
 
             ' Sort the units
-            .Sort(m_lvwUnits.ColumnSortAscending, m_lvwUnits.SortColumn)
+            .SortUnits(m_lvwUnits.ColumnSortAscending, m_lvwUnits.SortColumn)
         End With
 
         ' Disable redraw updating while adding units
@@ -1327,11 +1332,12 @@ Public Class frmMain
     Private Sub ObjectLayout(ByVal layout As CALConvert.Layout)
         ' Position and style the display
         With m_tbxDisplay
+            ' Only a multiline text box takes the layout's height here; one line is sized to its font.
+            .Multiline = True
             .Bounds = layout.Display.Bounds
             .BackColor = layout.Display.BackColor
             .ForeColor = layout.Display.ForeColor
-            ' The control's previous font is disposed before the layout's font is assigned.
-            .Font.Dispose()
+            ' The previous font is not disposed: until a layout is set it is the form's own.
             .Font = layout.Display.Font
         End With
 
@@ -1349,14 +1355,12 @@ Public Class frmMain
         ' Position the category combobox
         With m_cbxCategories
             .Bounds = layout.Category.Bounds
-            .Font.Dispose()
             .Font = layout.Category.Font
         End With
 
         ' Position the units view
         With m_lvwUnits
             .Bounds = layout.UnitsView.bounds
-            .Font.Dispose()
             .Font = layout.UnitsView.Font
         End With
 
@@ -1676,7 +1680,7 @@ Public Class frmMain
         Options.AngleFormat = m_infoBar.AngleFormat
 
         ' Update calculator
-        m_calc.AngleFormat = Options.AngleFormat
+        m_calc.AngleType = Options.AngleFormat
 
         ' Recalculate anywhere necessary
         AngleFormatCheck()

@@ -74,7 +74,7 @@ Public Class frmOptions
 
         ' The combo item order must match the enum values, since the selected index is converted
         ' straight to the enum.
-        modGlobal.Options.NumberFormat = CType([Enum].ToObject(GetType(modGlobal.NumberFormat), cbxNumberFormat.SelectedIndex), modGlobal.NumberFormat)
+        modGlobal.Options.ResultFormat = CType([Enum].ToObject(GetType(modGlobal.ResultFormat), cbxNumberFormat.SelectedIndex), modGlobal.ResultFormat)
         modGlobal.Options.DecimalPlaces = Convert.ToInt32(nudDecimalPlaces.Value)
         modGlobal.Options.AngleFormat = CType([Enum].ToObject(GetType(modGlobal.AngleFormat), cbxAngleFormat.SelectedIndex), modGlobal.AngleFormat)
 
@@ -119,7 +119,7 @@ Public Class frmOptions
         ckbUseLayoutFile.Checked = Not modGlobal.Options.LayoutFile = ""
         If ckbUseLayoutFile.Checked Then tbxFilename.Text = modGlobal.Options.LayoutFile
 
-        cbxNumberFormat.SelectedIndex = CType(modGlobal.Options.NumberFormat, Integer)
+        cbxNumberFormat.SelectedIndex = CType(modGlobal.Options.ResultFormat, Integer)
         nudDecimalPlaces.Value = modGlobal.Options.DecimalPlaces
 
         cbxAngleFormat.SelectedIndex = CType(modGlobal.Options.AngleFormat, Integer)

@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Text
 Imports CALConvert.[Const]
-Imports CALConvert.RC4Crypto
 
 Public Class frmRegister
 
@@ -111,10 +110,10 @@ Public Class frmRegister
 
     Private Sub btnRegister_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRegister.Click
 
-        Dim regCheck As New CALConvert.CALRegistrationCodeCheck
+        Dim regCheck As New CALConvert.IBANChecker
 
         ' On a bad code the dialog stays open and no file is written.
-        If (Not regCheck.CheckRegistrationCode(tbxRegCode.Text)) Then
+        If (Not regCheck.IsValid(tbxRegCode.Text)) Then
 
             Dim message As String
             message = "Invalid registration code!" + ControlChars.Lf + ControlChars.Lf + _
@@ -151,7 +150,7 @@ Public Class frmRegister
         Array.Copy(BitConverter.GetBytes(fileLength), 0, outputBuffer, 0, 8)
 
         ' The whole 100-byte buffer, timestamp included, is written encrypted.
-        binWriter.Write(EncryptBytes(outputBuffer))
+        binWriter.Write(RC4Crypto.EncryptBytes(outputBuffer))
 
         binWriter.Close()
         fileOutput.Close()
