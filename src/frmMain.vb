@@ -135,7 +135,7 @@ Public Class frmMain
     ''' With a Nothing class name, the window is matched by title only.
     ''' </summary>
     Private Declare Ansi Function FindWindow Lib "CoreDll.dll" ( _
-    ByVal lpClassName As String, _
+    <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpClassName As String, _
     ByVal lpWindowName As String _
     ) As IntPtr
 
@@ -1129,6 +1129,8 @@ Public Class frmMain
 
     ' Handles the changing of a category
     Private Sub CategoryCobo_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles m_cbxCategories.SelectedIndexChanged
+        ' Here removing the selected item raises this with no selection; the delete selects another.
+        If m_cbxCategories.SelectedIndex = -1 Then Exit Sub
         ' Refill the units view
         PopulateUnitsView()
 

@@ -553,6 +553,7 @@ Public Class frmUnit
                     For j = 0 To mNewCategories.Item(lbxCategory.SelectedIndex).Count - 1
                         oUnit = mNewCategories.Item(lbxCategory.SelectedIndex).Item(j)
                         If oUnit.Name.ToUpper <> mActualUnit.Name.ToUpper Then
+                            If oUnit.ConvertFrom.ToUpper = mActualUnit.Name.ToUpper Then oUnit.ConvertFrom = tbxName.Text
                             Dim s As String = oUnit.StrFactor
                             ' Only bracketed references are rewritten, ignoring case. For example,
                             ' renaming Inch to In turns "[inch]*12" into "[In]*12".
@@ -696,7 +697,6 @@ Public Class frmUnit
             Me.lblConvertUsing.Enabled = False
         End If
         Me.cbxConvertFrom.Enabled = Me.lblConvertUsing.Enabled
-        If Me.cbxConvertFrom.Enabled Then cbxConvertFrom.SelectedItem = 0
     End Sub
 
     Private Sub tbxName_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles tbxName.TextChanged
