@@ -304,7 +304,7 @@ Public Class Calc
             ' Stored values must be boxed Double, since DirectCast accepts no other type.
             x = DirectCast(_symbols.Item(symbol), Double)
           Else
-            Throw New CalcExpressionException("Unknown symbol", _index - symbol.Length, symbol.Length)
+            Throw New CalcExpressionException("Unknown symbol", _index - symbol.Length - 1, symbol.Length)
           End If
         End If
       Case Else

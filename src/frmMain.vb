@@ -837,7 +837,6 @@ Public Class frmMain
     ' Loads the categories, runs on a separate thread
     Private Sub GetCategories()
         ' Local definitions
-        Dim udtCategory As CALConvert.Category
         Dim cfg As New Config
 
         ' Load the categories with configuration class
@@ -846,17 +845,18 @@ Public Class frmMain
         ' Set the global category variable from the configuration class
         m_categories = cfg.Categories
 
-        ' Add the name of the categories to the combobox in order
-        For Each udtCategory In cfg.Categories
-            m_cbxCategories.Items.Add(udtCategory.Name)
-        Next
-
         ' Finish on the GUI thread
         Me.Invoke(New EventHandler(AddressOf GetCategoriesCallback))
     End Sub
 
     ' Enable ui components disabled for category load, setting the default index
     Private Sub GetCategoriesCallback(ByVal sender As Object, ByVal e As System.EventArgs)
+        ' Add the name of the categories to the combobox in order, here on the GUI thread: the
+        ' desktop's combo box is not safe to fill from the loading thread.
+        For Each udtCategory As CALConvert.Category In m_categories
+            m_cbxCategories.Items.Add(udtCategory.Name)
+        Next
+
         mnuItems.Enabled = True
         ' Setting the index raises SelectedIndexChanged, which fills the units view; at least one
         ' category must exist.

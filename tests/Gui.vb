@@ -49,21 +49,65 @@ Friend Module Gui
         End If
         BFR = 0
         Options = New Settings.Options
-        Dim main As New frmMain
-        Run(main, Function() main.mnuItems.Enabled, Sub() steps(main), Sub() OpenNETCF.Windows.Forms.ApplicationEx.Run(main))
+        OnGuiThread(Sub()
+                        Dim main As New frmMain
+                        RunHere(main, Function() main.mnuItems.Enabled, Sub() steps(main), Sub() OpenNETCF.Windows.Forms.ApplicationEx.Run(main))
+                    End Sub)
     End Sub
 
-    ''' <summary>Shows a dialog modally and runs the steps once it is shown, then closes it.</summary>
-    Public Sub RunDialog(ByVal dialog As Form, ByVal steps As Action)
-        Run(dialog, Function() dialog.Visible, steps, Sub() dialog.ShowDialog())
+    ''' <summary>Makes a dialog and shows it modally, runs the steps once it is shown, then closes it.</summary>
+    Public Function RunDialog(Of T As Form)(ByVal create As Func(Of T), ByVal steps As Action(Of T)) As T
+        Dim dialog As T = Nothing
+        OnGuiThread(Sub()
+                        dialog = create()
+                        RunHere(dialog, Function() dialog.Visible, Sub() steps(dialog), Sub() dialog.ShowDialog())
+                    End Sub)
+        Return dialog
+    End Function
+
+    Private ReadOnly m_jobs As New Concurrent.BlockingCollection(Of Action)
+    Private m_guiThread As Threading.Thread
+
+    ''' <summary>
+    ''' Does the work on the one thread that all windows of the tests use, as a program's windows
+    ''' all live on its main thread.
+    ''' </summary>
+    Private Sub OnGuiThread(ByVal work As Action)
+        If m_guiThread Is Nothing Then
+            m_guiThread = New Threading.Thread(Sub()
+                                                   For Each job As Action In m_jobs.GetConsumingEnumerable()
+                                                       job()
+                                                   Next
+                                               End Sub) With {.IsBackground = True}
+            m_guiThread.SetApartmentState(Threading.ApartmentState.STA)
+            m_guiThread.Start()
+        End If
+        Dim failure As Exception = Nothing
+        Dim done As New Threading.ManualResetEvent(False)
+        m_jobs.Add(Sub()
+                       Try
+                           work()
+                       Catch ex As Exception
+                           failure = ex
+                       Finally
+                           done.Set()
+                       End Try
+                   End Sub)
+        done.WaitOne()
+        If failure IsNot Nothing Then Throw failure
     End Sub
 
     Private m_failure As Exception
+    Private ReadOnly m_shown As New Dictionary(Of Form, Long)
     Private m_watch As Stopwatch
 
-    Private Sub Run(ByVal form As Form, ByVal ready As Func(Of Boolean), ByVal steps As Action, ByVal show As Action)
+    Private Sub RunHere(ByVal form As Form, ByVal ready As Func(Of Boolean), ByVal steps As Action, ByVal show As Action)
         Dim started As Boolean = False
+        ' Windows of earlier tests are finalized now, not while this one opens.
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
         m_failure = Nothing
+        m_shown.Clear()
         m_watch = Stopwatch.StartNew()
         Seen.Clear()
         Messages.Clear()
@@ -108,7 +152,10 @@ Friend Module Gui
                     Dim actions As New List(Of Action)(m_later)
                     m_later.Clear()
                     For Each f As Form In New ArrayList(Application.OpenForms)
-                        If f IsNot main AndAlso f.Visible AndAlso Not Seen.Contains(f.GetHashCode().ToString()) Then actions.Add(Sub() AnswerDialog(f))
+                        If f Is main OrElse Not f.Visible OrElse Seen.Contains(f.GetHashCode().ToString()) Then Continue For
+                        ' Answered as a user does, once it has been up a moment.
+                        If Not m_shown.ContainsKey(f) Then m_shown(f) = m_watch.ElapsedMilliseconds
+                        If m_watch.ElapsedMilliseconds - m_shown(f) > 200 Then actions.Add(Sub() AnswerDialog(f))
                     Next
                     For Each a As Action In actions
                         Using Answering(main)

@@ -414,7 +414,7 @@ Public Class JobTests
     ' 29
     <Fact> Public Sub ALandscapeScreenIsOfferedPortraitAndClosesWhenItCannotTurn()
         Dim output As String = ""
-        RunDialog(New Form, Sub()
+        RunDialog(Function() New Form, Sub(form)
                                 AnswerMessage("Yes")
                                 Answer(Function(f) ClickButton(f, "OK", f.GetType().Name = "MessageBoxForm"))
                                 output = NativeOutput(Sub() Assert.False(OrientationCheck(320)))
@@ -434,19 +434,18 @@ Public Class JobTests
     <Fact> Public Sub TheNewUnitWizardAddsAConversionByFactor()
         Dim categories As Categories = DefaultCategories()
         Dim length As Integer = categories.IndexOf("Length")
-        Dim wizard As New frmUnit(categories, length)
-        RunDialog(wizard, Sub()
-                              wizard.btnNext.PerformClick()
-                              Field(Of TextBox)(wizard, "tbxName").Text = "Yard"
-                              wizard.btnNext.PerformClick()
-                              Field(Of ComboBox)(wizard, "cbxType").SelectedItem = UnitType.Conversion
-                              Field(Of ComboBox)(wizard, "cbxConvertFrom").SelectedItem = "Foot"
-                              wizard.btnNext.PerformClick()
-                              Field(Of TextBox)(wizard, "tbxExpression1").Text = "1/3"
-                              wizard.btnNext.PerformClick()
-                              Field(Of TextBox)(wizard, "tbxSuffix").Text = " yd"
-                              wizard.btnNext.PerformClick()
-                              wizard.btnNext.PerformClick()
+        Dim wizard As frmUnit = RunDialog(Function() New frmUnit(categories, length), Sub(form)
+                              form.btnNext.PerformClick()
+                              Field(Of TextBox)(form, "tbxName").Text = "Yard"
+                              form.btnNext.PerformClick()
+                              Field(Of ComboBox)(form, "cbxType").SelectedItem = UnitType.Conversion
+                              Field(Of ComboBox)(form, "cbxConvertFrom").SelectedItem = "Foot"
+                              form.btnNext.PerformClick()
+                              Field(Of TextBox)(form, "tbxExpression1").Text = "1/3"
+                              form.btnNext.PerformClick()
+                              Field(Of TextBox)(form, "tbxSuffix").Text = " yd"
+                              form.btnNext.PerformClick()
+                              form.btnNext.PerformClick()
                           End Sub)
         Assert.Equal(DialogResult.OK, wizard.DialogResult)
         Dim c As Category = wizard.Categories(length)
@@ -459,12 +458,11 @@ Public Class JobTests
     <Fact> Public Sub EditUnitRenamesAndTheUnitsConvertedFromItFollow()
         Dim categories As Categories = DefaultCategories()
         Dim length As Integer = categories.IndexOf("Length")
-        Dim wizard As New frmUnit(categories, length, categories(length).IndexOf("Foot"))
-        RunDialog(wizard, Sub()
-                              wizard.btnNext.PerformClick()
-                              Field(Of TextBox)(wizard, "tbxName").Text = "Feet"
+        Dim wizard As frmUnit = RunDialog(Function() New frmUnit(categories, length, categories(length).IndexOf("Foot")), Sub(form)
+                              form.btnNext.PerformClick()
+                              Field(Of TextBox)(form, "tbxName").Text = "Feet"
                               For page As Integer = 2 To 6
-                                  wizard.btnNext.PerformClick()
+                                  form.btnNext.PerformClick()
                               Next
                           End Sub)
         Dim c As Category = wizard.Categories(length)
@@ -477,8 +475,7 @@ Public Class JobTests
     ' 22 (New Category, as the test's own call behind the licence)
     <Fact> Public Sub NewCategoryAddsItInOrderAndRefusesATakenName()
         Dim categories As Categories = DefaultCategories()
-        Dim dialog As New frmCategory With {.Categories = categories}
-        RunDialog(dialog, Sub()
+        RunDialog(Function() New frmCategory With {.Categories = categories}, Sub(dialog)
                               AnswerMessage("OK")
                               dialog.tbxName.Text = "length"
                               dialog.btnOK.PerformClick()
