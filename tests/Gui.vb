@@ -47,12 +47,20 @@ Friend Module Gui
             File.Delete(ConfigFile)
             File.Delete([Const].REG_FILE)
         End If
-        BFR = 0
-        Options = New Settings.Options
-        OnGuiThread(Sub()
-                        Dim main As New frmMain
-                        RunHere(main, Function() main.mnuItems.Enabled, Sub() steps(main), Sub() OpenNETCF.Windows.Forms.ApplicationEx.Run(main))
-                    End Sub)
+        For attempt As Integer = 1 To 2
+            BFR = 0
+            Options = New Settings.Options
+            Try
+                OnGuiThread(Sub()
+                                Dim main As New frmMain
+                                RunHere(main, Function() main.mnuItems.Enabled, Sub() steps(main), Sub() OpenNETCF.Windows.Forms.ApplicationEx.Run(main))
+                            End Sub)
+                Return
+            Catch ex As Exception When attempt = 1 AndAlso ex.InnerException IsNot Nothing AndAlso Not ex.InnerException.StackTrace.Contains("CALConvert")
+                ' Now and then Mono's own window code fails as a window shows, with none of the
+                ' program's code running: that start is tried once more.
+            End Try
+        Next
     End Sub
 
     ''' <summary>Makes a dialog and shows it modally, runs the steps once it is shown, then closes it.</summary>
