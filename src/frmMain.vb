@@ -786,10 +786,9 @@ Public Class frmMain
         m_cbxCategories.Enabled = False
         m_lvwUnits.Enabled = False
 
-        ' Load categories on separate thread so message loop can proceed
-        Dim thrCategoryLoad As New Thread(AddressOf GetCategories)
-        ' The categories load on a separate thread while the message loop keeps running.
-        thrCategoryLoad.Start()
+        ' Load categories, here on the GUI thread: Mono's Invoke from a loading thread can run the
+        ' callback on that thread, against the window as it is being shown.
+        GetCategories()
 
         ' Display does not seem to show border on startup.
         ' Setting focus to the display fixes this.
@@ -834,9 +833,10 @@ Public Class frmMain
         tbbShortCutList.ImageIndex = 3
     End Sub
 
-    ' Loads the categories, runs on a separate thread
+    ' Loads the categories
     Private Sub GetCategories()
         ' Local definitions
+        Dim udtCategory As CALConvert.Category
         Dim cfg As New Config
 
         ' Load the categories with configuration class
@@ -845,18 +845,17 @@ Public Class frmMain
         ' Set the global category variable from the configuration class
         m_categories = cfg.Categories
 
+        ' Add the name of the categories to the combobox in order
+        For Each udtCategory In cfg.Categories
+            m_cbxCategories.Items.Add(udtCategory.Name)
+        Next
+
         ' Finish on the GUI thread
         Me.Invoke(New EventHandler(AddressOf GetCategoriesCallback))
     End Sub
 
     ' Enable ui components disabled for category load, setting the default index
     Private Sub GetCategoriesCallback(ByVal sender As Object, ByVal e As System.EventArgs)
-        ' Add the name of the categories to the combobox in order, here on the GUI thread: the
-        ' desktop's combo box is not safe to fill from the loading thread.
-        For Each udtCategory As CALConvert.Category In m_categories
-            m_cbxCategories.Items.Add(udtCategory.Name)
-        Next
-
         mnuItems.Enabled = True
         ' Setting the index raises SelectedIndexChanged, which fills the units view; at least one
         ' category must exist.

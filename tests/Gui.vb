@@ -47,20 +47,12 @@ Friend Module Gui
             File.Delete(ConfigFile)
             File.Delete([Const].REG_FILE)
         End If
-        For attempt As Integer = 1 To 2
-            BFR = 0
-            Options = New Settings.Options
-            Try
-                OnGuiThread(Sub()
-                                Dim main As New frmMain
-                                RunHere(main, Function() main.mnuItems.Enabled, Sub() steps(main), Sub() OpenNETCF.Windows.Forms.ApplicationEx.Run(main))
-                            End Sub)
-                Return
-            Catch ex As Exception When attempt = 1 AndAlso ex.InnerException IsNot Nothing AndAlso Not ex.InnerException.StackTrace.Contains("CALConvert")
-                ' Now and then Mono's own window code fails as a window shows, with none of the
-                ' program's code running: that start is tried once more.
-            End Try
-        Next
+        BFR = 0
+        Options = New Settings.Options
+        OnGuiThread(Sub()
+                        Dim main As New frmMain
+                        RunHere(main, Function() main.mnuItems.Enabled, Sub() steps(main), Sub() OpenNETCF.Windows.Forms.ApplicationEx.Run(main))
+                    End Sub)
     End Sub
 
     ''' <summary>Makes a dialog and shows it modally, runs the steps once it is shown, then closes it.</summary>
@@ -106,16 +98,11 @@ Friend Module Gui
     End Sub
 
     Private m_failure As Exception
-    Private ReadOnly m_shown As New Dictionary(Of Form, Long)
     Private m_watch As Stopwatch
 
     Private Sub RunHere(ByVal form As Form, ByVal ready As Func(Of Boolean), ByVal steps As Action, ByVal show As Action)
         Dim started As Boolean = False
-        ' Windows of earlier tests are finalized now, not while this one opens.
-        GC.Collect()
-        GC.WaitForPendingFinalizers()
         m_failure = Nothing
-        m_shown.Clear()
         m_watch = Stopwatch.StartNew()
         Seen.Clear()
         Messages.Clear()
@@ -161,9 +148,7 @@ Friend Module Gui
                     m_later.Clear()
                     For Each f As Form In New ArrayList(Application.OpenForms)
                         If f Is main OrElse Not f.Visible OrElse Seen.Contains(f.GetHashCode().ToString()) Then Continue For
-                        ' Answered as a user does, once it has been up a moment.
-                        If Not m_shown.ContainsKey(f) Then m_shown(f) = m_watch.ElapsedMilliseconds
-                        If m_watch.ElapsedMilliseconds - m_shown(f) > 200 Then actions.Add(Sub() AnswerDialog(f))
+                        actions.Add(Sub() AnswerDialog(f))
                     Next
                     For Each a As Action In actions
                         Using Answering(main)
