@@ -72,10 +72,9 @@ Public Class Button
                 g.Clear(If(pressed, Color.SteelBlue, Color.WhiteSmoke))
                 g.DrawRectangle(Pens.Gray, 0, 0, m_bounds.Width - 1, m_bounds.Height - 1)
                 If Not pressed Then g.DrawLine(Pens.DimGray, 1, m_bounds.Height - 2, m_bounds.Width - 2, m_bounds.Height - 2)
-                Dim format As New StringFormat
-                format.Alignment = StringAlignment.Center
-                format.LineAlignment = StringAlignment.Center
-                Using brush As New SolidBrush(If(pressed, Color.White, If(Shift AndAlso IsShiftAvailable, Color.DarkRed, Color.Black)))
+                Using format As New StringFormat, brush As New SolidBrush(If(pressed, Color.White, If(Shift AndAlso IsShiftAvailable, Color.DarkRed, Color.Black)))
+                    format.Alignment = StringAlignment.Center
+                    format.LineAlignment = StringAlignment.Center
                     g.DrawString(caption, m_font, brush, New RectangleF(0, 0, m_bounds.Width, m_bounds.Height), format)
                 End Using
             End Using

@@ -91,10 +91,9 @@ Public Class InfoBar
             If m_shift Then e.Graphics.DrawString("SHIFT", m_indicatorFont, brush, 1, Height \ 2)
         End Using
         If Text <> "" Then
-            Dim format As New StringFormat
-            format.Alignment = StringAlignment.Far
-            format.LineAlignment = StringAlignment.Center
-            Using brush As New SolidBrush(ForeColor)
+            Using format As New StringFormat, brush As New SolidBrush(ForeColor)
+                format.Alignment = StringAlignment.Far
+                format.LineAlignment = StringAlignment.Center
                 e.Graphics.DrawString(Text, ResultFont, brush, New RectangleF(INDICATOR_WIDTH, 0, Width - INDICATOR_WIDTH, Height), format)
             End Using
         End If
