@@ -186,11 +186,11 @@ Public Class Config
             ' Attribute order here is the order LoadOptions reads: layout, dp, numberFormat,
             ' angleFormat, currency, memory, unitsViewColumnWidths.
             .Write("<options ")
-            .Write("layout=""" & Options.LayoutFile & """ ")
+            .Write("layout=""" & Security.SecurityElement.Escape(Options.LayoutFile) & """ ")
             .Write("dp=""" & Options.DecimalPlaces & """ ")
             .Write("numberFormat=""" & Options.ResultFormat & """ ")
             .Write("angleFormat=""" & Options.AngleFormat & """ ")
-            .WriteLine("currency=""" & Options.CurrencyCat & """ ")
+            .WriteLine("currency=""" & Security.SecurityElement.Escape(Options.CurrencyCat) & """ ")
             .WriteLine("memory=""" & memories & """ ")
             .WriteLine("unitsViewColumnWidths=""" & unitsViewColumnWidths & """/>")
             .WriteLine("<categories>")
@@ -285,7 +285,7 @@ Public Class Config
 
     Private Shared Sub writeCategory(ByVal category As Category, ByVal stw As System.IO.StreamWriter)
         With stw
-            .WriteLine("<category n=""" & category.Name & """ i=""" & category.Information & """>")
+            .WriteLine("<category n=""" & Security.SecurityElement.Escape(category.Name) & """ i=""" & Security.SecurityElement.Escape(category.Information) & """>")
             For Each u As Unit In category
                 .Write("<unit>")
                 Select Case u.Type
@@ -303,23 +303,23 @@ Public Class Config
                         .Write("4|")
                 End Select
                 If u.DateFormula Then
-                    .Write("1|{0}|", u.Name)
+                    .Write("1|{0}|", Security.SecurityElement.Escape(u.Name))
                 Else
-                    .Write("|{0}|", u.Name)
+                    .Write("|{0}|", Security.SecurityElement.Escape(u.Name))
                 End If
                 ' A unit line is type|dateFlag|name|precision|prefix|suffix followed by
                 ' type-specific fields. For example, "0||km|2|||1000|m|5" is a Conversion named km
                 ' with precision 2, factor 1000 from m, and value 5.
-                .Write("{0}|{1}|{2}|", u.Precision, u.Prefix, u.Suffix)
+                .Write("{0}|{1}|{2}|", u.Precision, Security.SecurityElement.Escape(u.Prefix), Security.SecurityElement.Escape(u.Suffix))
                 Select Case u.Type
                     Case UnitType.Constant, UnitType.Result
-                        .Write(u.Expression)
+                        .Write(Security.SecurityElement.Escape(u.Expression))
                     Case UnitType.Conversion
                         ' The value is written with NFI so that readCategory parses it with the
                         ' same format.
-                        .Write("{0}|{1}|{2}", u.StrFactor, u.ConvertFrom, u.Value.ToString(NFI))
+                        .Write("{0}|{1}|{2}", Security.SecurityElement.Escape(u.StrFactor), Security.SecurityElement.Escape(u.ConvertFrom), u.Value.ToString(NFI))
                     Case UnitType.ConversionFormula
-                        .Write("{0}|{1}|{2}", u.FormulaTo, u.FormulaFrom, u.ConvertFrom)
+                        .Write("{0}|{1}|{2}", Security.SecurityElement.Escape(u.FormulaTo), Security.SecurityElement.Escape(u.FormulaFrom), Security.SecurityElement.Escape(u.ConvertFrom))
                     Case UnitType.Variable
                         .Write(u.Value)
                 End Select
@@ -735,8 +735,13 @@ Public Class Categories
     Public Function Clone() As Object Implements ICloneable.Clone
         Dim c As New Categories
         For Each category As Category In List
-            ' Categories are copied, but their units are still shared with the original.
-            c.Add(CType(category.Clone, Category))
+            ' Categories and their units are copied, so changes to the copy leave the original as
+            ' it was.
+            Dim copy As New Category(category.Name, category.Information)
+            For Each u As Unit In category
+                copy.Add(CType(u.Clone, Unit))
+            Next
+            c.Add(copy)
         Next
         Return c
     End Function

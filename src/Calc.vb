@@ -324,8 +324,8 @@ Public Class Calc
   End Function
 
   ''' <summary>
-  ''' Accepts at most one '.' and one E, with a sign only right after E, as in 1.5E-3. A lone '.' is
-  ''' rejected.
+  ''' Accepts at most one '.' and one E, with a sign only right after E, as in 1.5E-3. A lone '.', and
+  ''' a number that ends in E or its sign, are rejected.
   ''' </summary>
   Private Function NumberValue() As Double
 
@@ -358,7 +358,7 @@ Public Class Calc
       End If
     Loop
 
-    If num = CULTURE_NEUTRAL_FIELD_SEPARATOR_MARK Then Throw New CalcExpressionException("Invalid number format", _index - num.Length, num.Length + 1)
+    If num = CULTURE_NEUTRAL_FIELD_SEPARATOR_MARK OrElse "E+-".IndexOf(num.Chars(num.Length - 1)) > -1 Then Throw New CalcExpressionException("Invalid number format", _index - num.Length, num.Length + 1)
     Return Double.Parse(num, NFI)
 
   End Function

@@ -54,6 +54,7 @@ Public Class InfoBar
     ''' </summary>
     Public Sub SetResult(ByVal result As Double)
         m_result = result
+        m_resultDisplayed = True
         Dim maxChars As Integer
         Using g As Graphics = CreateGraphics()
             maxChars = CInt(Math.Floor((Width - INDICATOR_WIDTH) / g.MeasureString("0", ResultFont).Width))
@@ -62,7 +63,8 @@ Public Class InfoBar
     End Sub
 
     ''' <summary>
-    ''' Shows an error message in place of a result.
+    ''' Shows an error message in place of a result. It is no result: ResultDisplayed stays False,
+    ''' since the display holds an expression that the history did not take.
     ''' </summary>
     Public Sub SetResult(ByVal message As String)
         ShowText(message)
@@ -79,7 +81,6 @@ Public Class InfoBar
     End Sub
 
     Private Sub ShowText(ByVal s As String)
-        m_resultDisplayed = True
         Text = s
         Invalidate()
     End Sub

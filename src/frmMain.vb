@@ -644,6 +644,8 @@ Public Class frmMain
         NFI.NumberDecimalSeparator = "."
         ' Check the orientation - if landscape then exit app
         If Not OrientationCheck(Me.Width) Then
+            ' Mono sets the form's menu after Load, on the window that Close has destroyed.
+            Me.Menu = Nothing
             Me.Close()
             Exit Sub
         End If
@@ -1081,11 +1083,11 @@ Public Class frmMain
                     m_shortCutsListView = New ShortCutsListView
                     m_shortCutsListView.Parent = Me
                     m_shortCutsListView.BringToFront()
-                    m_shortCutsListView.lvwShortCuts.Focus()
                     m_shortCutsListView.Show()
+                    m_shortCutsListView.lvwShortCuts.Focus()
                 Else
-                    m_shortCutsListView.lvwShortCuts.Focus()
                     m_shortCutsListView.Show()
+                    m_shortCutsListView.lvwShortCuts.Focus()
                 End If
         End Select
 
@@ -1282,6 +1284,8 @@ Public Class frmMain
 #Region " Form Closing "
 
     Protected Overrides Sub OnClosing(ByVal e As System.ComponentModel.CancelEventArgs)
+        ' Closed by the orientation check before Load made the memories: nothing to save.
+        If cmuMemory Is Nothing Then Exit Sub
         ' Save all memories
         Dim strMemories As String = Nothing, mnuItem As System.Windows.Forms.MenuItem
         For Each mnuItem In cmuMemory.MenuItems
@@ -1325,7 +1329,7 @@ Public Class frmMain
         If bolCopy Then
             Dim udtUnit As CALConvert.Unit = m_categories(m_cbxCategories.SelectedIndex)(m_lvwUnits.SelectedIndices(0))
             With Me
-                .DisplayInput(udtUnit.Value.ToString("g" & udtUnit.Precision))
+                .DisplayInput(FormattedResult(udtUnit.Value, udtUnit.Precision, 12))
             End With
         End If
     End Sub

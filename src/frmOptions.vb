@@ -118,6 +118,8 @@ Public Class frmOptions
 
         ckbUseLayoutFile.Checked = Not modGlobal.Options.LayoutFile = ""
         If ckbUseLayoutFile.Checked Then tbxFilename.Text = modGlobal.Options.LayoutFile
+        ' Setting Checked in code raises no CheckStateChanged here, so the layout controls are set now.
+        ckbUseLayoutFile_CheckStateChanged(Nothing, Nothing)
 
         cbxNumberFormat.SelectedIndex = CType(modGlobal.Options.ResultFormat, Integer)
         nudDecimalPlaces.Value = modGlobal.Options.DecimalPlaces

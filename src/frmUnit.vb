@@ -564,6 +564,7 @@ Public Class frmUnit
                                 s = oUnit.FormulaFrom
                                 oUnit.FormulaFrom = Regex.Replace(s, "\[" & oldName & "\]", "[" & tbxName.Text & "]", RegexOptions.IgnoreCase)
                             End If
+                            If oUnit.Expression.IndexOf("["c) <> -1 Then oUnit.Expression = Regex.Replace(oUnit.Expression, "\[" & oldName & "\]", "[" & tbxName.Text & "]", RegexOptions.IgnoreCase)
                         Else
                             oUnit.Name = tbxName.Text
                         End If
@@ -579,13 +580,6 @@ Public Class frmUnit
                 Me.cbxType.Focus()
                 iPage += 1
             Case 3
-                If ckbIsFormula.Visible AndAlso ckbIsFormula.Checked Then
-                    ' ConversionFormula is stored only when the formula box is shown and checked;
-                    ' otherwise the type picked in the list is used.
-                    mNewCategories.Item(lbxCategory.SelectedIndex).Item(Me.mNewCategories.Item(lbxCategory.SelectedIndex).IndexOf(tbxName.Text)).Type = UnitType.ConversionFormula
-                Else
-                    mNewCategories.Item(lbxCategory.SelectedIndex).Item(Me.mNewCategories.Item(lbxCategory.SelectedIndex).IndexOf(tbxName.Text)).Type = CType(cbxType.SelectedItem, UnitType)
-                End If
                 ' Sets the Next button for the expression page before that page is shown.
                 tbxExpression1_TextChanged(Nothing, Nothing)
                 Me.pnlType.Visible = False
@@ -618,6 +612,13 @@ Public Class frmUnit
                             End If
                         End If
                 End Select
+                If ckbIsFormula.Visible AndAlso ckbIsFormula.Checked Then
+                    ' ConversionFormula is stored only when the formula box is shown and checked;
+                    ' otherwise the type picked in the list is used.
+                    mNewCategories.Item(lbxCategory.SelectedIndex).Item(Me.mNewCategories.Item(lbxCategory.SelectedIndex).IndexOf(tbxName.Text)).Type = UnitType.ConversionFormula
+                Else
+                    mNewCategories.Item(lbxCategory.SelectedIndex).Item(Me.mNewCategories.Item(lbxCategory.SelectedIndex).IndexOf(tbxName.Text)).Type = CType(cbxType.SelectedItem, UnitType)
+                End If
                 If Me.ValidateExpressions = False Then Exit Sub
                 Me.lblPanelTitle.Text = "Enter prefix and suffix for the unit"
                 pnlExpre.Visible = False
@@ -831,19 +832,19 @@ Public Class frmUnit
         Dim c As New Calc
         Dim iUnit As Integer = mNewCategories.Item(lbxCategory.SelectedIndex).IndexOf(tbxName.Text)
 
-        mNewCategories.Item(lbxCategory.SelectedIndex).Item(iUnit).ConvertFrom = CStr(cbxConvertFrom.SelectedItem)
+        mNewCategories.Item(lbxCategory.SelectedIndex).Item(iUnit).ConvertFrom = If(CStr(cbxConvertFrom.SelectedItem), "")
         mNewCategories.Item(lbxCategory.SelectedIndex).Item(iUnit).DateFormula = False
 
         If CType(cbxType.SelectedItem, UnitType) <> UnitType.Variable Then
             ' Any of these date and time names marks the unit as a date formula. The pattern needs
-            ' a non-word character after the name, so "YEAR(@)" matches but "YEARS" does not, and
-            ' neither does a name at the very end of the text.
+            ' a non-word character or the end of the text after the name, so "YEAR(@)" and "NOW"
+            ' match but "YEARS" does not.
             Dim formulaNames As String() = "SECOND,MINUTE,HOUR,DAY,DATE,MONTH,NOW,TIME,YEAR,DATESERIAL,TIMESERIAL,WEEK".Split(","c)
             Dim index As Integer
             For i = 0 To 1
                 If i = 1 AndAlso formulas(1) = "" Then Exit For
                 For index = 0 To formulaNames.Length - 1
-                    If Regex.IsMatch(formulas(i), "\b" & formulaNames(index) & "[^\w|$]", RegexOptions.IgnoreCase) Then
+                    If Regex.IsMatch(formulas(i), "\b" & formulaNames(index) & "(\W|$)", RegexOptions.IgnoreCase) Then
                         mNewCategories.Item(lbxCategory.SelectedIndex).Item(iUnit).DateFormula = True
                         ' Leaves only the inner loop; the second formula is still scanned.
                         Exit For
@@ -873,7 +874,7 @@ Public Class frmUnit
                     Try
                         ' Errors in this second pass are reported against the convert-from field,
                         ' not the first expression.
-                        backup.UpdateUnits(backup.IndexOf(unitName), oldUnitValue)
+                        backup.UpdateUnits(backup.IndexOf(tbxName.Text), oldUnitValue)
                     Catch ex As CalcExpressionException
                         DisplayExpressionException(ex, lblConvertFrom, tbxExpression2)
                         Return False

@@ -305,12 +305,12 @@ Public Class JobTests
     ' 17
     <Fact> Public Sub ActivatingAUnitPutsItsValueInTheDisplayAndCopyValueCopiesIt()
         RunMain(Sub(main)
-                    ChooseCategory(main, "Length")
-                    SelectUnit(main, "Kilometre")
+                    ChooseCategory(main, "Falling Object")
+                    SelectUnit(main, "Distance")
                     Invoke(Units(main), "OnItemActivate", EventArgs.Empty)
-                    Assert.Equal("0.001", Display(main).Text)
+                    Assert.Equal("44.13", Display(main).Text)
                     main.cmuUnitsCopyValue.PerformClick()
-                    Assert.Equal("0.001", Clipboard.GetText())
+                    Assert.Equal("44.13", Clipboard.GetText())
                 End Sub)
     End Sub
 
@@ -431,45 +431,54 @@ Public Class JobTests
     End Function
 
     ' 19 (the wizard, as the test's own call behind the licence)
-    <Fact> Public Sub TheNewUnitWizardAddsAConversionByFactor()
+    <Fact> Public Sub TheNewUnitWizardAddsAConversionByFormula()
         Dim categories As Categories = DefaultCategories()
-        Dim length As Integer = categories.IndexOf("Length")
-        Dim wizard As frmUnit = RunDialog(Function() New frmUnit(categories, length), Sub(form)
+        Dim temperature As Integer = categories.IndexOf("Temperature")
+        Dim wizard As frmUnit = RunDialog(Function() New frmUnit(categories, temperature), Sub(form)
                               form.btnNext.PerformClick()
-                              Field(Of TextBox)(form, "tbxName").Text = "Yard"
+                              Field(Of TextBox)(form, "tbxName").Text = "Rankine"
                               form.btnNext.PerformClick()
                               Field(Of ComboBox)(form, "cbxType").SelectedItem = UnitType.Conversion
-                              Field(Of ComboBox)(form, "cbxConvertFrom").SelectedItem = "Foot"
+                              Field(Of ComboBox)(form, "cbxConvertFrom").SelectedItem = "Celsius"
                               form.btnNext.PerformClick()
-                              Field(Of TextBox)(form, "tbxExpression1").Text = "1/3"
+                              Field(Of CheckBox)(form, "ckbIsFormula").Checked = True
+                              Field(Of TextBox)(form, "tbxExpression1").Text = "(x+273.15)*9/5"
+                              Field(Of TextBox)(form, "tbxExpression2").Text = "x*5/9-273.15"
                               form.btnNext.PerformClick()
-                              Field(Of TextBox)(form, "tbxSuffix").Text = " yd"
+                              Field(Of TextBox)(form, "tbxSuffix").Text = " °R"
                               form.btnNext.PerformClick()
                               form.btnNext.PerformClick()
                           End Sub)
         Assert.Equal(DialogResult.OK, wizard.DialogResult)
-        Dim c As Category = wizard.Categories(length)
-        c.UpdateUnits()
-        Assert.Equal(" yd", c(c.IndexOf("Yard")).Suffix)
-        Assert.Equal(1.0936, c(c.IndexOf("Yard")).Value, 4)
+        Dim c As Category = wizard.Categories(temperature)
+        c.UpdateUnits(c.IndexOf("Celsius"), 100)
+        Assert.Equal(" °R", c(c.IndexOf("Rankine")).Suffix)
+        Assert.Equal(671.67, c(c.IndexOf("Rankine")).Value, 6)
     End Sub
 
     ' 20
-    <Fact> Public Sub EditUnitRenamesAndTheUnitsConvertedFromItFollow()
+    <Fact> Public Sub EditUnitRenamesTheUnitsThatUseItAndCancelLeavesThemAsTheyWere()
         Dim categories As Categories = DefaultCategories()
         Dim length As Integer = categories.IndexOf("Length")
-        Dim wizard As frmUnit = RunDialog(Function() New frmUnit(categories, length, categories(length).IndexOf("Foot")), Sub(form)
+        RunDialog(Function() New frmUnit(categories, length, categories(length).IndexOf("Centimetre")), Sub(form)
+                      form.btnNext.PerformClick()
+                      Field(Of TextBox)(form, "tbxName").Text = "cm"
+                      form.btnNext.PerformClick()
+                      form.btnCancel.PerformClick()
+                  End Sub)
+        Assert.Equal("Centimetre", categories(length)(categories(length).IndexOf("Inch")).ConvertFrom)
+        Dim falling As Integer = categories.IndexOf("Falling Object")
+        Dim wizard As frmUnit = RunDialog(Function() New frmUnit(categories, falling, categories(falling).IndexOf("t")), Sub(form)
                               form.btnNext.PerformClick()
-                              Field(Of TextBox)(form, "tbxName").Text = "Feet"
+                              Field(Of TextBox)(form, "tbxName").Text = "time"
                               For page As Integer = 2 To 6
                                   form.btnNext.PerformClick()
                               Next
                           End Sub)
-        Dim c As Category = wizard.Categories(length)
-        Assert.Equal(-1, c.IndexOf("Foot"))
-        Assert.Equal("Feet", c(c.IndexOf("Mile")).ConvertFrom)
-        c.UpdateUnits()
-        Assert.Equal(3.2808, c(c.IndexOf("Feet")).Value, 4)
+        Dim c As Category = wizard.Categories(falling)
+        Assert.Equal("[g]*[time]", c(c.IndexOf("Speed")).Expression)
+        c.UpdateUnits(c.IndexOf("time"), 2)
+        Assert.Equal(19.6133, c(c.IndexOf("Distance")).Value, 4)
     End Sub
 
     ' 22 (New Category, as the test's own call behind the licence)

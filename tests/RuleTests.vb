@@ -30,6 +30,7 @@ Public Class RuleTests
     <InlineData("1+", "Missing term", 2, 0)>
     <InlineData("(1+2", "Unbalanced parensis", 4, 0)>
     <InlineData("1.2.3", "Invalid number format", 0, 4)>
+    <InlineData("2E+", "Invalid number format", 0, 4)>
     <InlineData("2*[Foot]", "Unknown symbol", 3, 4)>
     <InlineData("dateserial(2024,13,1)", "Greater than max. limit", 16, 0)>
     <InlineData("sin 1", "Missing '('", 3, 0)>
@@ -133,21 +134,23 @@ Public Class RuleTests
 
     <Fact> Public Sub SavedSettingsReadBackAndABadFileGivesTheDefaults()
         File.Delete(ConfigFile)
-        Options = New Settings.Options With {.LayoutFile = "/tmp/keys.ccl", .DecimalPlaces = 6, .ResultFormat = ResultFormat.Fixed, .AngleFormat = AngleFormat.Gradients, .CurrencyCat = "Money"}
+        Options = New Settings.Options With {.LayoutFile = "/tmp/keys & more.ccl", .DecimalPlaces = 6, .ResultFormat = ResultFormat.Fixed, .AngleFormat = AngleFormat.Gradients, .CurrencyCat = "Money"}
         Dim categories As Categories = Defaults()
         Dim falling As Category = categories(categories.IndexOf("Falling Object"))
         falling(falling.IndexOf("t")).Value = 7
+        falling.Information = "Distance <d> & ""time"""
         Config.SaveConfigFile(categories, "1|2|3|4|5|6|7|8", "10|20|30")
         Options = New Settings.Options
         Dim cfg As New Config
         cfg.LoadOptions()
         cfg.LoadCategories(False)
-        Assert.Equal("/tmp/keys.ccl|6|Fixed|Gradients|Money", String.Join("|", Options.LayoutFile, Options.DecimalPlaces, Options.ResultFormat, Options.AngleFormat, Options.CurrencyCat))
+        Assert.Equal("/tmp/keys & more.ccl|6|Fixed|Gradients|Money", String.Join("|", Options.LayoutFile, Options.DecimalPlaces, Options.ResultFormat, Options.AngleFormat, Options.CurrencyCat))
         Assert.Equal("8", cfg(7))
         Assert.Equal(30, cfg.UnitsViewColumnWidths(2))
         Assert.Equal(4, cfg.Categories.Count)
         Dim read As Category = cfg.Categories(cfg.Categories.IndexOf("Falling Object"))
         Assert.Equal(7.0, ValueOf(read, "t"))
+        Assert.Equal("Distance <d> & ""time""", read.Information)
         Assert.Equal("[g]*[t]^2/2", read(read.IndexOf("Distance")).Expression)
         Dim temperature As Category = cfg.Categories(cfg.Categories.IndexOf("Temperature"))
         Assert.Equal("(@-32)*5/9", temperature(temperature.IndexOf("Fahrenheit")).FormulaFrom)
@@ -206,6 +209,11 @@ Public Class RuleTests
         Assert.Equal("", history.Retrieve(ResultsHistory.Retreive.Previous, False))
         history.Add("4")
         Assert.Equal("4", history.Retrieve(ResultsHistory.Retreive.Next, False))
+        ' An error message is no result: the display holds an expression the history did not take.
+        history.Add("5")
+        Dim bar As New InfoBar
+        bar.SetResult("Missing term")
+        Assert.Equal("5", history.Retrieve(ResultsHistory.Retreive.Next, bar.ResultDisplayed))
     End Sub
 
     <Fact> Public Sub ResultsFollowTheNumberFormatAndFallBackWhenTooLong()
