@@ -747,12 +747,6 @@ Public Class frmUnit
     End Sub
 
     Private Function ValidateExpressions() As Boolean
-        Dim unitName As String
-        If mActualUnit IsNot Nothing Then
-            unitName = mActualUnit.Name
-        Else
-            unitName = tbxName.Text
-        End If
         Dim lowerBound As Integer
         Dim formulas(1) As String
         formulas(0) = ""
