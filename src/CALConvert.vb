@@ -269,17 +269,20 @@ Public Class Config
         Dim xmlreader As New XmlTextReader(filename)
         xmlreader.WhitespaceHandling = WhitespaceHandling.Significant
         xmlreader.XmlResolver = Nothing
-        Do While xmlreader.Read()
-            If xmlreader.NodeType = XmlNodeType.Element Then
-                Select Case xmlreader.Name
-                    Case "category"
-                        ' Each category found replaces the previous one, so only the last is
-                        ' returned; a file with none returns Nothing.
-                        category = readCategory(xmlreader)
-                End Select
-            End If
-        Loop
-        xmlreader.Close()
+        Try
+            Do While xmlreader.Read()
+                If xmlreader.NodeType = XmlNodeType.Element Then
+                    Select Case xmlreader.Name
+                        Case "category"
+                            ' Each category found replaces the previous one, so only the last is
+                            ' returned; a file with none returns Nothing.
+                            category = readCategory(xmlreader)
+                    End Select
+                End If
+            Loop
+        Finally
+            xmlreader.Close()
+        End Try
         Return category
     End Function
 
@@ -321,7 +324,7 @@ Public Class Config
                     Case UnitType.ConversionFormula
                         .Write("{0}|{1}|{2}", Security.SecurityElement.Escape(u.FormulaTo), Security.SecurityElement.Escape(u.FormulaFrom), Security.SecurityElement.Escape(u.ConvertFrom))
                     Case UnitType.Variable
-                        .Write(u.Value)
+                        .Write(Security.SecurityElement.Escape(u.Expression))
                 End Select
                 .WriteLine("</unit>")
             Next
@@ -571,9 +574,9 @@ Public Class Category
         ' Clone adds the same Unit objects, so values set on them below also change the units
         ' placed back in this list.
         Dim category As Category = CType(Me.Clone, Category)
-        ' Clear goes through OnClear, not OnRemove, so baseUnit and the formula counter keep their
-        ' values while the list is rebuilt.
-        Me.List.Clear()
+        ' The units are gathered in their new order in updated, and this list takes them only once
+        ' every value is worked out, so a unit that fails to evaluate leaves the category whole.
+        Dim updated As New ArrayList
         'seperate variables and expressions from conversion units
         Dim i As Integer = category.Count - 1
         ' Walk backwards so RemoveAt never shifts an index not yet visited.
@@ -584,7 +587,7 @@ Public Class Category
                     If u.DateFormula Then
                         u.Value = calc.Expression(u.Expression)
                     End If
-                    Me.List.Add(u)
+                    updated.Add(u)
                     ' Constants enter the symbol table first, so variable and result expressions
                     ' can refer to them.
                     calc.Symbols.Add(u.Name, u.Value)
@@ -611,7 +614,7 @@ Public Class Category
                         u.Value = calc.Expression(u.Expression)
                     End If
                 End If
-                Me.List.Add(u)
+                updated.Add(u)
                 calc.Symbols.Add(u.Name, u.Value)
             Next
         End If
@@ -622,7 +625,7 @@ Public Class Category
             Do While update.Name <> baseUnit
                 calc.Symbols.Add(update.Name, value)
                 update.Value = value
-                Me.List.Add(update)
+                updated.Add(update)
                 If update.Type = UnitType.Conversion Then
                     If update.FactorHasTokens Then
                         value = value / calc.Expression(update.StrFactor)
@@ -643,7 +646,7 @@ Public Class Category
             Loop
             update.Value = value
             calc.Symbols.Add(update.Name, value)
-            Me.List.Add(update)
+            updated.Add(update)
             category.RemoveAt(category.IndexOf(update))
         Else
             ' A VB string compared with Nothing treats it as "", so this only tests that a base
@@ -652,13 +655,18 @@ Public Class Category
                 i = category.IndexOf(baseUnit)
                 u = CType(category.Item(i), Unit)
                 calc.Symbols.Add(u.Name, u.Value)
-                Me.List.Add(u)
+                updated.Add(u)
                 category.RemoveAt(i)
             End If
         End If
 
         'now we convert the rest of the units
+        Dim count As Integer = -1
         Do
+            ' A pass that places no unit leaves only units whose source is missing or is a result;
+            ' the next pass places them as they are, as it does units with no source.
+            Dim stuck As Boolean = (category.Count = count)
+            count = category.Count
             ' Each pass places the units whose source is already in the symbol table, so chains of
             ' any depth resolve over repeated passes.
             For i = category.Count - 1 To 0 Step -1
@@ -674,13 +682,13 @@ Public Class Category
                     Else
                         u.Value = calc.Expression(u.FormulaTo.Replace("@", CDbl(calc.Symbols.Item(u.ConvertFrom)).ToString))
                     End If
-                    ' Me.List.Add goes through IList, not the Add overload, so the base unit and
+                    ' The list takes the units without the Add overload, so the base unit and
                     ' formula count are not touched again.
-                    Me.List.Add(category.Item(i))
+                    updated.Add(category.Item(i))
                     calc.Symbols.Add(u.Name, u.Value)
                     category.RemoveAt(i)
-                ElseIf u.ConvertFrom = "" Then
-                    Me.List.Add(category.Item(i))
+                ElseIf u.ConvertFrom = "" OrElse stuck Then
+                    updated.Add(category.Item(i))
                     calc.Symbols.Add(u.Name, u.Value)
                     category.RemoveAt(i)
                 End If
@@ -691,9 +699,13 @@ Public Class Category
         If expressions.Count > 0 Then
             For Each u In expressions
                 u.Value = calc.Expression(u.Expression)
-                Me.List.Add(u)
+                updated.Add(u)
             Next
         End If
+        ' Clear goes through OnClear, not OnRemove, so baseUnit and the formula counter keep their
+        ' values while the list is refilled.
+        Me.List.Clear()
+        Me.InnerList.AddRange(updated)
     End Sub
 
     Public ReadOnly Property BaseName() As String

@@ -20,6 +20,10 @@ Public Class Calc
   Private _symbols As New HybridDictionary(True)
   Private _angleType As AngleFormat = AngleFormat.Degree
   ''' <summary>
+  ''' One generator for every RND, since generators made close together share their time seed.
+  ''' </summary>
+  Private Shared _random As New Random
+  ''' <summary>
   ''' Multiplying by DEGRAD turns degrees into radians: 180 * DEGRAD is about 3.1416.
   ''' </summary>
   Private Const DEGRAD As Double = 0.01745329252
@@ -50,6 +54,8 @@ Public Class Calc
     _expression = equation.ToUpper
     _index = 0
     ret = AndOrXor()
+    ' Text left over after the whole expression is an error, not ignored.
+    If _index < _expression.Length Then Throw New CalcExpressionException(If(_expression.Chars(_index) = ")"c, "Unbalanced parensis", "Missing operator"), _index, _expression.Length - _index)
     Return ret
 
   End Function
@@ -71,27 +77,27 @@ Public Class Calc
   Private Function AndOrXor() As Double
 
     Dim x As Double = LogicExpr()
-    If _index = _expression.Length Then Return x
-
-    Dim s As String = [Operator]()
-
-    If s Is Nothing Then Return x
+    Dim s As String
 
     ' Operands go through Convert.ToInt32, which rounds halves to even: 2.5 becomes 2 and 3.5
-    ' becomes 4. Each call combines at most one pair, and the right side is a single LogicExpr.
-    Select Case s
-      Case "AND"
-        _index += s.Length
-        x = System.Convert.ToInt32(x) And System.Convert.ToInt32(LogicExpr())
-      Case "OR"
-        _index += s.Length
-        x = System.Convert.ToInt32(x) Or System.Convert.ToInt32(LogicExpr())
-      Case "XOR"
-        _index += s.Length
-        x = System.Convert.ToInt32(x) Xor System.Convert.ToInt32(LogicExpr())
-      Case Else
-        Throw New CalcExpressionException("Unknown operator", _index, 0)
-    End Select
+    ' becomes 4. Looping keeps AND, OR and XOR left-associative: 1 OR 2 AND 4 is 3 AND 4 = 0.
+    Do While _index < _expression.Length
+      s = [Operator]()
+      If s Is Nothing Then Exit Do
+      Select Case s
+        Case "AND"
+          _index += s.Length
+          x = System.Convert.ToInt32(x) And System.Convert.ToInt32(LogicExpr())
+        Case "OR"
+          _index += s.Length
+          x = System.Convert.ToInt32(x) Or System.Convert.ToInt32(LogicExpr())
+        Case "XOR"
+          _index += s.Length
+          x = System.Convert.ToInt32(x) Xor System.Convert.ToInt32(LogicExpr())
+        Case Else
+          Throw New CalcExpressionException("Unknown operator", _index, 0)
+      End Select
+    Loop
 
     Return x
 
@@ -271,7 +277,7 @@ Public Class Calc
   Private Function TermValue() As Double
 
     Dim x As Double
-    Dim symbol As String
+    Dim symbol As String = ""
 
     Select Case _expression.Chars(_index)
       Case "("c
@@ -351,7 +357,8 @@ Public Class Calc
           num &= _expression.Chars(_index)
           _index += 1
         Else
-          Throw New CalcExpressionException("Invalid number format", _index - num.Length, num.Length + 1)
+          ' A sign after the exponent's digits is the next operator, as in 1E2-50.
+          Exit Do
         End If
       Else
         Exit Do
@@ -462,11 +469,11 @@ Public Class Calc
           End If
         Case "DATESERIAL"
           ' Year 1-9999, month 1-12, day 1-31. A day inside 1-31 can still be invalid for its
-          ' month, and any parse failure is rethrown as a plain Exception with the same message.
+          ' month, and that failure is rethrown as a plain Exception with the same message.
           topValues = New Integer() {1, 9999, 1, 12, 1, 31}
           values = ParameterValues(3, topValues)
           Try
-            x = Date.Parse("#" & Microsoft.VisualBasic.Right("0000" & values(0), 4) & "," & values(1) & "," & values(2) & "#").Ticks \ 864000000000L
+            x = New Date(Convert.ToInt32(values(0)), Convert.ToInt32(values(1)), Convert.ToInt32(values(2))).Ticks \ 864000000000L
           Catch e As Exception
             Throw New Exception(e.Message)
           End Try
@@ -476,7 +483,7 @@ Public Class Calc
           ' Fraction of a day: TIMESERIAL(12,0,0) is 43200/86400 = 0.5.
           x = (values(0) * 3600 + values(1) * 60 + values(2)) / SECONDS_PER_DAY
         Case "WEEK"
-          topValues = New Integer() {1, 9999, 1, 12, 0, 31}
+          topValues = New Integer() {1, 9999, 1, 12, 1, 31}
           values = ParameterValues(3, topValues)
           Dim cal As System.Globalization.Calendar
           cal = Globalization.CultureInfo.InvariantCulture.Calendar
@@ -570,7 +577,7 @@ Public Class Calc
           values = ParameterValues(1)
           x = Math.Log10(values(0))
         Case "RND"
-          Dim r As New Random
+          Dim r As Random = _random
           x = r.NextDouble
           r = Nothing
         Case "ROUND"
@@ -618,7 +625,7 @@ Public Class Calc
         ops &= _expression.Chars(i)
       End If
       i += 1
-    Loop
+    Loop While i < _expression.Length
 
     Return ops
 
@@ -691,7 +698,7 @@ Public Class Calc
   End Function
 
   Public Function ATanH(ByVal value As Double) As Double
-    ATanH = Math.Log((1.0 / value + 1) / (1.0 / value - 1)) / 2.0
+    ATanH = Math.Log((1 + value) / (1 - value)) / 2.0
   End Function
 
   Public Function ACotH(ByVal value As Double) As Double
@@ -722,8 +729,9 @@ Public Class Calc
 
   Public Function TanH(ByVal value As Double) As Double
     Dim ePowX As Double
-    ePowX = Math.Exp(value)
-    TanH = (ePowX - 1.0 / ePowX) / (ePowX + 1.0 / ePowX)
+    ' e^-2|x| cannot overflow, so a large argument gives plus or minus 1.
+    ePowX = Math.Exp(-2.0 * Math.Abs(value))
+    TanH = Math.Sign(value) * (1.0 - ePowX) / (1.0 + ePowX)
   End Function
 
 End Class

@@ -20,6 +20,8 @@ Public Class RuleTests
     <InlineData("1<<3", 8)>
     <InlineData("6 and 3", 2)>
     <InlineData("1.5e-3*2", 0.003)>
+    <InlineData("1e2-50", 50)>
+    <InlineData("1 or 2 and 4", 0)>
     <InlineData("fact(4)+frac(-2.5)", 23.5)>
     <InlineData("hour(timeserial(18,30,0))", 18)>
     Public Sub CalcKeepsPrecedenceAssociativityAndFunctions(ByVal expression As String, ByVal expected As Double)
@@ -34,11 +36,23 @@ Public Class RuleTests
     <InlineData("2*[Foot]", "Unknown symbol", 3, 4)>
     <InlineData("dateserial(2024,13,1)", "Greater than max. limit", 16, 0)>
     <InlineData("sin 1", "Missing '('", 3, 0)>
+    <InlineData("1+2)", "Unbalanced parensis", 3, 1)>
+    <InlineData("2 3", "Missing operator", 2, 1)>
     Public Sub CalcErrorsNameTheFaultyPart(ByVal expression As String, ByVal message As String, ByVal start As Integer, ByVal length As Integer)
         Dim ex As CalcExpressionException = Assert.Throws(Of CalcExpressionException)(Function() Evaluate(expression))
         Assert.Equal(message, ex.Message)
         Assert.Equal(start, ex.Start)
         Assert.Equal(length, ex.Length)
+    End Sub
+
+    <Fact> Public Sub DateSerialGivesTheSameDayWhateverTheCulture()
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("th-TH")
+        Try
+            Assert.Equal(CDbl(New Date(2024, 3, 1).Ticks \ 864000000000L), Evaluate("dateserial(2024,3,1)"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact> Public Sub TrigFollowsTheAngleFormat()
@@ -106,6 +120,25 @@ Public Class RuleTests
         Assert.Equal(2.5, ValueOf(money, "Pound"))
     End Sub
 
+    <Fact> Public Sub UpdateUnitsEndsWithAMissingSourceAndKeepsTheUnitsWhenOneFails()
+        Dim categories As Categories = Defaults()
+        Dim length As Category = categories(categories.IndexOf("Length"))
+        Dim yard As New Unit(UnitType.Conversion, "Yard")
+        yard.StrFactor = "3"
+        yard.ConvertFrom = "Fathom"
+        yard.Value = 4
+        length.Add(yard)
+        Assert.True(Threading.Tasks.Task.Run(Sub() length.UpdateUnits(length.IndexOf("Mile"), 1)).Wait(10000), "UpdateUnits did not end")
+        Assert.Equal(4.0, ValueOf(length, "Yard"))
+        Assert.Equal(1609.344, ValueOf(length, "Metre"), 6)
+        Dim falling As Category = categories(categories.IndexOf("Falling Object"))
+        Dim height As New Unit(UnitType.Result, "Height")
+        height.Expression = "[h]*2"
+        falling.Add(height)
+        Assert.Throws(Of CalcExpressionException)(Sub() falling.UpdateUnits(falling.IndexOf("t"), 2))
+        Assert.Equal(5, falling.Count)
+    End Sub
+
     <Fact> Public Sub ACategoryKnowsItsBaseUnitDateFormulasAndSorts()
         Dim categories As Categories = Defaults()
         Dim length As Category = categories(categories.IndexOf("Length"))
@@ -137,7 +170,7 @@ Public Class RuleTests
         Options = New Settings.Options With {.LayoutFile = "/tmp/keys & more.ccl", .DecimalPlaces = 6, .ResultFormat = ResultFormat.Fixed, .AngleFormat = AngleFormat.Gradients, .CurrencyCat = "Money"}
         Dim categories As Categories = Defaults()
         Dim falling As Category = categories(categories.IndexOf("Falling Object"))
-        falling(falling.IndexOf("t")).Value = 7
+        falling(falling.IndexOf("t")).Expression = "[g]/2"
         falling.Information = "Distance <d> & ""time"""
         Config.SaveConfigFile(categories, "1|2|3|4|5|6|7|8", "10|20|30")
         Options = New Settings.Options
@@ -149,7 +182,7 @@ Public Class RuleTests
         Assert.Equal(30, cfg.UnitsViewColumnWidths(2))
         Assert.Equal(4, cfg.Categories.Count)
         Dim read As Category = cfg.Categories(cfg.Categories.IndexOf("Falling Object"))
-        Assert.Equal(7.0, ValueOf(read, "t"))
+        Assert.Equal("[g]/2", read(read.IndexOf("t")).Expression)
         Assert.Equal("Distance <d> & ""time""", read.Information)
         Assert.Equal("[g]*[t]^2/2", read(read.IndexOf("Distance")).Expression)
         Dim temperature As Category = cfg.Categories(cfg.Categories.IndexOf("Temperature"))
