@@ -17,6 +17,7 @@ Public Class CreateProcess
     ByVal lpEnvironment As IntPtr, ByVal lpszCurrentDir As IntPtr, _
     ByVal si() As Byte, ByVal pi As ProcessInformation) As Integer
 
+  Private Declare Function CloseHandle Lib "CoreDll.dll" (ByVal hObject As IntPtr) As Integer
 
   ''' <summary>
   ''' Starts ExeName with CmdLine and returns at once without waiting. The caller learns nothing
@@ -27,7 +28,11 @@ Public Class CreateProcess
     ' si is 129 zero bytes, indices 0 to 128, passed as the startup information.
     Dim si(128) As Byte
 
-    CreateProcess(ExeName, CmdLine, IntPtr.Zero, IntPtr.Zero, 0, 0, IntPtr.Zero, IntPtr.Zero, si, pi)
+    If CreateProcess(ExeName, CmdLine, IntPtr.Zero, IntPtr.Zero, 0, 0, IntPtr.Zero, IntPtr.Zero, si, pi) <> 0 Then
+      ' The new process runs on by itself; its process and thread handles are not needed here.
+      CloseHandle(pi.hProcess)
+      CloseHandle(pi.hThread)
+    End If
 
   End Sub
 

@@ -97,12 +97,12 @@ Friend Module KeyboardEx
     Public Sub SendKey(ByVal virtualKey As Byte, ByVal silent As Boolean)
 
         Dim cmd As Integer = 0
-        ' silent passes -1 as the extra info on both the press and the release.
-        If silent = True Then cmd = -1
+        ' silent adds KEYEVENTF_SILENT to the flags of both the press and the release.
+        If silent = True Then cmd = KeyEventFlags.KEYEVENTF_SILENT
 
         ' The press is always followed by a release, so the key is not left held down.
-        keybd_event(virtualKey, 0, 0, cmd)
-        keybd_event(virtualKey, 0, CType(KeyEventFlags.KEYEVENTF_KEYUP, Integer), cmd)
+        keybd_event(virtualKey, 0, cmd, 0)
+        keybd_event(virtualKey, 0, CType(KeyEventFlags.KEYEVENTF_KEYUP, Integer) Or cmd, 0)
 
     End Sub
 

@@ -89,16 +89,15 @@ Friend Module ClipboardEx
         EmptyClipboard()
 
         'Call SetClipboardData.
-        SetClipboardData(CF_UNICODETEXT, hMem)
+        Dim hData As IntPtr = SetClipboardData(CF_UNICODETEXT, hMem)
 
         'Close the clbay board.
         CloseClipboard()
 
-        'Free the user's unprotected global memory.
-        LocalFree(hMem)
+        'Free the memory only when the clipboard did not take it: once taken, the clipboard owns it.
+        If hData.Equals(System.IntPtr.Zero) Then LocalFree(hMem)
 
-        ' True means only that the clipboard opened and the memory was allocated; the result of
-        ' SetClipboardData is not checked.
+        ' True means only that the clipboard opened and the memory was allocated.
         Return True
     End Function
 
@@ -118,12 +117,13 @@ Friend Module ClipboardEx
         End If
 
         Dim IntHandle As IntPtr = GetClipboardData(CF_UNICODETEXT)
-        If IntPtr.Size = 0 Then
+        If IntHandle.Equals(System.IntPtr.Zero) Then
+            CloseClipboard()
             Return ""
         End If
 
+        ' PtrToStringUni stops at the terminating null, so the text comes back whole.
         Dim strClipped As String = Marshal.PtrToStringUni(IntHandle)
-        strClipped = strClipped.Substring(0, strClipped.Length - 2)
 
         ' PtrToStringUni has already copied the text into managed memory, so the clipboard-owned
         ' buffer is no longer read after closing.
