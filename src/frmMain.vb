@@ -616,6 +616,9 @@ Public Class frmMain
     Private Sub cmuUnits_Popup(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmuUnits.Popup
         ' Copy value is only available when the units view has a selected unit
         cmuUnitsCopyValue.Enabled = If(m_lvwUnits.Focus AndAlso (m_lvwUnits.SelectedIndices.Count > 0), True, False)
+        ' Editing and deleting a unit needs a selected unit
+        cmuUnitsEdit.Enabled = m_lvwUnits.SelectedIndices.Count > 0
+        cmuUnitsDelete.Enabled = cmuUnitsEdit.Enabled
     End Sub
 
     Private Sub cmuUnitsCopyValue_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmuUnitsCopyValue.Click
@@ -939,7 +942,9 @@ Public Class frmMain
                 G.Dispose()
 
                 ' Update form
-                Me.CreateGraphics.DrawImage(m_bmpBackground, m_clickState.Button.Bounds, m_clickState.Button.Bounds, GraphicsUnit.Pixel)
+                G = Me.CreateGraphics
+                G.DrawImage(m_bmpBackground, m_clickState.Button.Bounds, m_clickState.Button.Bounds, GraphicsUnit.Pixel)
+                G.Dispose()
             End If
         Next
 
@@ -963,7 +968,9 @@ Public Class frmMain
                 G.Dispose()
 
                 ' Update form
-                Me.CreateGraphics.DrawImage(m_bmpBackground, m_clickState.Button.Bounds, m_clickState.Button.Bounds, GraphicsUnit.Pixel)
+                G = Me.CreateGraphics
+                G.DrawImage(m_bmpBackground, m_clickState.Button.Bounds, m_clickState.Button.Bounds, GraphicsUnit.Pixel)
+                G.Dispose()
             ElseIf Not m_clickState.Button.Bounds.Contains(e.X, e.Y) AndAlso m_clickState.WithinBounds Then
                 ' Reverse the button state
                 m_clickState.Button.ClickState = DirectCast([Enum].ToObject(GetType(Button.State), (m_clickState.Button.ClickState + 1) Mod 2), Button.State)
@@ -980,7 +987,9 @@ Public Class frmMain
                 G.Dispose()
 
                 ' Update form
-                Me.CreateGraphics.DrawImage(m_bmpBackground, m_clickState.Button.Bounds, m_clickState.Button.Bounds, GraphicsUnit.Pixel)
+                G = Me.CreateGraphics
+                G.DrawImage(m_bmpBackground, m_clickState.Button.Bounds, m_clickState.Button.Bounds, GraphicsUnit.Pixel)
+                G.Dispose()
             End If
         End If
     End Sub
@@ -999,7 +1008,9 @@ Public Class frmMain
                 G.Dispose()
 
                 ' Update form
-                Me.CreateGraphics.DrawImage(m_bmpBackground, m_clickState.Button.Bounds, m_clickState.Button.Bounds, GraphicsUnit.Pixel)
+                G = Me.CreateGraphics
+                G.DrawImage(m_bmpBackground, m_clickState.Button.Bounds, m_clickState.Button.Bounds, GraphicsUnit.Pixel)
+                G.Dispose()
 
                 ' Process button function
                 DisplayInput(m_clickState.Button.Function)
@@ -1135,8 +1146,13 @@ Public Class frmMain
         ' Refill the units view
         PopulateUnitsView()
 
-        ' Set or cancel the timer for the categories if it has a time unit
-        m_tmrDateFormula.Enabled = m_categories(m_cbxCategories.SelectedIndex).ContainsDateFormula()
+        ' Set or cancel the timer for the categories if it has a time unit; while the form is
+        ' inactive the timer is gone, so what Activated is to do is set instead
+        If m_tmrDateFormula Is Nothing Then
+            m_bolTimerEnabled = m_categories(m_cbxCategories.SelectedIndex).ContainsDateFormula()
+        Else
+            m_tmrDateFormula.Enabled = m_categories(m_cbxCategories.SelectedIndex).ContainsDateFormula()
+        End If
     End Sub
 
     ' Sets up the unit display
@@ -1617,7 +1633,9 @@ Public Class frmMain
                         G.Dispose()
 
                         ' Redraw button to screen
-                        Me.CreateGraphics.DrawImage(.Bitmap, .X, .Y)
+                        G = Me.CreateGraphics
+                        G.DrawImage(.Bitmap, .X, .Y)
+                        G.Dispose()
                     End If
                 End With
             Next
@@ -1639,7 +1657,9 @@ Public Class frmMain
                         G.Dispose()
 
                         ' Redraw button to screen
-                        Me.CreateGraphics.DrawImage(.Bitmap, .X, .Y)
+                        G = Me.CreateGraphics
+                        G.DrawImage(.Bitmap, .X, .Y)
+                        G.Dispose()
                     End If
                 End With
             Next
@@ -1730,12 +1750,12 @@ Public Class frmMain
 
     Private Sub frmMain_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Activated
         ' Restart the unit display timer if it was running
-        If m_bolTimerEnabled Then
+        If m_tmrDateFormula Is Nothing Then
             ' Assigning the WithEvents field re-wires TickTimeout to the new timer. The direct
             ' call refreshes at once and enables the timer.
             m_tmrDateFormula = New System.Windows.Forms.Timer
             m_tmrDateFormula.Interval = TIMEOUT
-            TickTimeout(Nothing, Nothing)
+            If m_bolTimerEnabled Then TickTimeout(Nothing, Nothing)
         End If
     End Sub
 

@@ -55,11 +55,12 @@ Public Class frmOptions
     End Sub
 
     Private Sub frmOptions_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        If Not m_dlgOpen Is Nothing Then
-            ' An empty file name passes. A missing file cancels the close and returns focus to the
-            ' name box, so no option is saved.
-            If Not m_dlgOpen.FileName = "" AndAlso Not IO.File.Exists(m_dlgOpen.FileName) Then
-                MsgBox("Layout file '" & m_dlgOpen.FileName & "' does not exist.", MsgBoxStyle.Critical)
+        If ckbUseLayoutFile.Checked Then
+            ' The name box holds the file picked with the open dialog or typed. An empty file name
+            ' passes. A missing file cancels the close and returns focus to the name box, so no
+            ' option is saved.
+            If Not tbxFilename.Text = "" AndAlso Not IO.File.Exists(tbxFilename.Text) Then
+                MsgBox("Layout file '" & tbxFilename.Text & "' does not exist.", MsgBoxStyle.Critical)
 
                 tbxFilename.SelectAll()
                 tbxFilename.Focus()
@@ -68,7 +69,7 @@ Public Class frmOptions
 
                 Exit Sub
             Else
-                modGlobal.Options.LayoutFile = m_dlgOpen.FileName
+                modGlobal.Options.LayoutFile = tbxFilename.Text
             End If
         End If
 

@@ -236,7 +236,7 @@ Public Class frmUnit
     Private Sub mnuEditInsertSymbol_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuEditInsertSymbol.Click
         Const Symbols As String = "°²³$£€¥"
         ' The symbol list is rebuilt unless it is already filled and its first symbol is selected.
-        If lvwInsertItems.Items.Count = 0 OrElse _
+        If lvwInsertItems.Items.Count = 0 OrElse lvwInsertItems.SelectedIndices.Count = 0 OrElse _
             lvwInsertItems.Items(lvwInsertItems.SelectedIndices(0)).Text <> _
             Symbols.Chars(0) Then
 
@@ -533,8 +533,9 @@ Public Class frmUnit
                 End If
                 If oCategories.Item(lbxCategory.SelectedIndex).IndexOf(tbxName.Text) > -1 Then
                     ' A clash is allowed only with the unit being edited, compared ignoring case,
-                    ' so changing just the case of the name is accepted.
-                    If mActualUnit Is Nothing OrElse (mActualUnit IsNot Nothing AndAlso mActualUnit.Name.ToUpper <> tbxName.Text.ToUpper) Then
+                    ' so changing just the case of the name is accepted. In another category the
+                    ' unit of that name is another unit.
+                    If mActualUnit Is Nothing OrElse mCurrentCategory <> lbxCategory.SelectedIndex OrElse (mActualUnit IsNot Nothing AndAlso mActualUnit.Name.ToUpper <> tbxName.Text.ToUpper) Then
                         MsgBox("Another unit has the same name as " & Me.tbxName.Text & ".", MsgBoxStyle.Exclamation)
                         Exit Sub
                     End If
@@ -1008,7 +1009,7 @@ Public Class frmUnit
             If mCurrentCategory <> Me.lbxCategory.SelectedIndex Then
                 If bInitialValue Then
                     bInitialValue = False
-                    tbxExpression2.Text = "1"
+                    tbxExpression1.Text = "1"
                     mNewUnit.StrFactor = "1"
                 End If
                 cbxConvertFrom.SelectedIndex = 0
@@ -1049,6 +1050,8 @@ Public Class frmUnit
     End Sub
 
     Private Sub btnInsertInsert_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnInsertInsert.Click
+        ' Nothing is inserted until an item is selected.
+        If lvwInsertItems.SelectedIndices.Count = 0 Then Exit Sub
         Dim pos As Integer = oTextBox.SelectionStart
         Dim s As String = lvwInsertItems.Items.Item(lvwInsertItems.SelectedIndices(0)).Text
         ' A list whose first item is the first symbol holds symbols, which are inserted as they

@@ -331,6 +331,9 @@ Public Class JobTests
     <Fact> Public Sub DeleteUnitIsRefusedWhileAnotherUsesItElseAskedAndDone()
         RunMain(Sub(main)
                     ChooseCategory(main, "Length")
+                    Invoke(main, "cmuUnits_Popup", main.cmuUnits, EventArgs.Empty)
+                    Assert.False(main.cmuUnitsDelete.Enabled)
+                    Assert.False(main.cmuUnitsEdit.Enabled)
                     SelectUnit(main, "Foot")
                     AnswerMessage("OK")
                     main.mnuItemsDeleteUnit.PerformClick()
@@ -362,6 +365,10 @@ Public Class JobTests
                     main.mnuItemsCategoryDelete.PerformClick()
                     Assert.Equal(-1, Field(Of Categories)(main, "m_categories").IndexOf("Distance"))
                     Assert.Equal(3, Field(Of ComboBox)(main, "m_cbxCategories").Items.Count)
+                    ChooseCategory(main, "Date")
+                    AnswerMessage("Yes")
+                    main.mnuItemsCategoryDelete.PerformClick()
+                    Assert.Equal("Falling Object", Field(Of ComboBox)(main, "m_cbxCategories").Text)
                 End Sub)
     End Sub
 
@@ -479,6 +486,47 @@ Public Class JobTests
         Assert.Equal("[g]*[time]", c(c.IndexOf("Speed")).Expression)
         c.UpdateUnits(c.IndexOf("time"), 2)
         Assert.Equal(19.6133, c(c.IndexOf("Distance")).Value, 4)
+        ' Moved to a category that has a unit of its name, the unit is refused that name.
+        categories(length).Add(New Unit(UnitType.Constant, "Kelvin"))
+        Dim temperature As Integer = categories.IndexOf("Temperature")
+        RunDialog(Function() New frmUnit(categories, temperature, categories(temperature).IndexOf("Kelvin")), Sub(form)
+                      form.lbxCategory.SelectedIndex = length
+                      form.btnNext.PerformClick()
+                      AnswerMessage("OK")
+                      form.btnNext.PerformClick()
+                      form.btnCancel.PerformClick()
+                  End Sub)
+        Assert.Equal("Another unit has the same name as Kelvin.", Messages.Single())
+    End Sub
+
+    ' 19 (the wizard's lists of units and symbols to insert)
+    <Fact> Public Sub TheWizardInsertsOnlyASelectedUnitOrSymbol()
+        Dim categories As Categories = DefaultCategories()
+        Dim falling As Integer = categories.IndexOf("Falling Object")
+        RunDialog(Function() New frmUnit(categories, falling), Sub(form)
+                      form.btnNext.PerformClick()
+                      Field(Of TextBox)(form, "tbxName").Text = "Energy"
+                      form.btnNext.PerformClick()
+                      Field(Of ComboBox)(form, "cbxType").SelectedItem = UnitType.Result
+                      form.btnNext.PerformClick()
+                      Dim expression As TextBox = Field(Of TextBox)(form, "tbxExpression1")
+                      expression.Focus()
+                      Invoke(form, "cmuMain_Popup", form.cmuMain, EventArgs.Empty)
+                      form.cmuMainInsert.PerformClick()
+                      Assert.Equal(3, form.lvwInsertItems.Items.Count)
+                      form.btnInsertInsert.PerformClick()
+                      Assert.Equal("", expression.Text)
+                      form.btnInsertCancel.PerformClick()
+                      expression.Text = "[g]*2"
+                      form.btnNext.PerformClick()
+                      Dim suffix As TextBox = Field(Of TextBox)(form, "tbxSuffix")
+                      suffix.Focus()
+                      Invoke(form, "cmuMain_Popup", form.cmuMain, EventArgs.Empty)
+                      form.cmuMainInsert.PerformClick()
+                      form.btnInsertInsert.PerformClick()
+                      Assert.Equal("°", suffix.Text)
+                      form.btnCancel.PerformClick()
+                  End Sub)
     End Sub
 
     ' 22 (New Category, as the test's own call behind the licence)
@@ -507,7 +555,7 @@ Public Class JobTests
                     Answer(Function(f)
                                If Not TypeOf f Is frmOptions Then Return False
                                DirectCast(f, frmOptions).ckbUseLayoutFile.Checked = True
-                               GetType(frmOptions).GetField("m_dlgOpen", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(f, New OpenFileDialog With {.FileName = file})
+                               DirectCast(f, frmOptions).tbxFilename.Text = file
                                f.Close()
                                Return True
                            End Function)
