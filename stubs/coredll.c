@@ -74,7 +74,13 @@ int OpenClipboard(void *owner) { return 1; }
 int CloseClipboard(void) { return 1; }
 int EmptyClipboard(void) { to_host(H_EMPTY, 0, 0); return 1; }
 int IsClipboardFormatAvailable(int format) { return (int)to_host(H_HASFORMAT, format, 0); }
-intptr_t SetClipboardData(int format, void *mem) { return to_host(H_SETDATA, format, (intptr_t)mem); }
+/* The clipboard takes the memory it is given: the host copies the text out, so it is freed here. */
+intptr_t SetClipboardData(int format, void *mem)
+{
+    intptr_t taken = to_host(H_SETDATA, format, (intptr_t)mem);
+    if (taken) free(mem);
+    return taken;
+}
 
 void *LocalAlloc(int flags, int bytes) { return bytes > 0 ? calloc(1, (size_t)bytes) : 0; }
 void *LocalFree(void *mem) { free(mem); return 0; }
