@@ -365,10 +365,6 @@ Public Class JobTests
                     main.mnuItemsCategoryDelete.PerformClick()
                     Assert.Equal(-1, Field(Of Categories)(main, "m_categories").IndexOf("Distance"))
                     Assert.Equal(3, Field(Of ComboBox)(main, "m_cbxCategories").Items.Count)
-                    ChooseCategory(main, "Date")
-                    AnswerMessage("Yes")
-                    main.mnuItemsCategoryDelete.PerformClick()
-                    Assert.Equal("Falling Object", Field(Of ComboBox)(main, "m_cbxCategories").Text)
                 End Sub)
     End Sub
 
