@@ -1147,7 +1147,7 @@ Public Class frmMain
         PopulateUnitsView()
 
         ' Set or cancel the timer for the categories if it has a time unit; while the form is
-        ' inactive the timer is gone, so what Activated is to do is set instead
+        ' inactive there is no timer, so the choice is kept for Activated
         If m_tmrDateFormula Is Nothing Then
             m_bolTimerEnabled = m_categories(m_cbxCategories.SelectedIndex).ContainsDateFormula()
         Else
@@ -1740,7 +1740,7 @@ Public Class frmMain
         ' Stop the unit display timer while the form is inactive
         m_bolTimerEnabled = m_tmrDateFormula.Enabled
         ' The timer is disposed while the form is inactive; m_bolTimerEnabled records whether to
-        ' recreate it.
+        ' start it again.
         If m_tmrDateFormula.Enabled Then
             m_tmrDateFormula.Enabled = False
             m_tmrDateFormula.Dispose()
