@@ -469,13 +469,13 @@ Public Class Calc
           End If
         Case "DATESERIAL"
           ' Year 1-9999, month 1-12, day 1-31. A day inside 1-31 can still be invalid for its
-          ' month, and that failure is rethrown as a plain Exception with the same message.
+          ' month, and that failure is rethrown with the same message at the closing ')'.
           topValues = New Integer() {1, 9999, 1, 12, 1, 31}
           values = ParameterValues(3, topValues)
           Try
             x = New Date(Convert.ToInt32(values(0)), Convert.ToInt32(values(1)), Convert.ToInt32(values(2))).Ticks \ 864000000000L
           Catch e As Exception
-            Throw New Exception(e.Message)
+            Throw New CalcExpressionException(e.Message, _index - 1, 0)
           End Try
         Case "TIMESERIAL"
           topValues = New Integer() {0, 23, 0, 59, 0, 59}
@@ -489,7 +489,12 @@ Public Class Calc
           cal = Globalization.CultureInfo.InvariantCulture.Calendar
           ' Week rule and first weekday come from the current culture, so one date can give
           ' different week numbers on differently set devices.
-          x = cal.GetWeekOfYear(New Date(Convert.ToInt32(values(0)), Convert.ToInt32(values(1)), Convert.ToInt32(values(2))), Globalization.DateTimeFormatInfo.CurrentInfo.CalendarWeekRule, Globalization.DateTimeFormatInfo.CurrentInfo.FirstDayOfWeek)
+          ' A day inside 1-31 that its month lacks is reported as DATESERIAL reports it.
+          Try
+            x = cal.GetWeekOfYear(New Date(Convert.ToInt32(values(0)), Convert.ToInt32(values(1)), Convert.ToInt32(values(2))), Globalization.DateTimeFormatInfo.CurrentInfo.CalendarWeekRule, Globalization.DateTimeFormatInfo.CurrentInfo.FirstDayOfWeek)
+          Catch e As ArgumentOutOfRangeException
+            Throw New CalcExpressionException(e.Message, _index - 1, 0)
+          End Try
           cal = Nothing
 
           'Math functions

@@ -35,6 +35,7 @@ Public Class RuleTests
     <InlineData("2E+", "Invalid number format", 0, 4)>
     <InlineData("2*[Foot]", "Unknown symbol", 3, 4)>
     <InlineData("dateserial(2024,13,1)", "Greater than max. limit", 16, 0)>
+    <InlineData("dateserial(2024,2,30)", "Year, Month, and Day parameters describe an un-representable DateTime.", 20, 0)>
     <InlineData("sin 1", "Missing '('", 3, 0)>
     <InlineData("1+2)", "Unbalanced parensis", 3, 1)>
     <InlineData("2 3", "Missing operator", 2, 1)>
