@@ -30,7 +30,7 @@ Friend Module modGlobal
   ''' 255-space buffer. If no null appears, all 255 spaces are returned.
   ''' </summary>
   Private Function GetSpecialFolder_MyDocuments() As String
-    Dim dummy As New String(" "c, CType(255, Integer))
+    Dim dummy As New String(" "c, 255)
     SHGetSpecialFolderPath(0, dummy, SpecialFolder.CSIDL_PERSONAL, False)
     Dim index As Integer = dummy.IndexOf(ControlChars.NullChar)
 

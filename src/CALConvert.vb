@@ -14,7 +14,7 @@ Public Class KeyFilter
     ''' <summary>
     ''' &amp;H100 is WM_KEYDOWN; other messages pass through untouched.
     ''' </summary>
-    Private Const KEY_PRESSED As Int32 = &H100S
+    Private Const KEY_PRESSED As Int32 = &H100
 
     Public Event ArrowKey_Pressed(ByVal upKey As Boolean)
 
@@ -25,7 +25,7 @@ Public Class KeyFilter
     End Sub
 
     Public Function PreFilterMessage(ByRef m As Microsoft.WindowsCE.Forms.Message) As Boolean Implements Microsoft.WindowsCE.Forms.IMessageFilter.PreFilterMessage
-        Dim key As Integer = CType(m.WParam, IntPtr).ToInt32
+        Dim key As Integer = m.WParam.ToInt32
         'select the key that was pressed and simulate the click event.
         If m.Msg = KEY_PRESSED Then
             Select Case key
@@ -134,10 +134,10 @@ Public Class Config
                                 Options.DecimalPlaces = Integer.Parse(xmlread.Value)
                                 xmlread.MoveToNextAttribute()
                                 xmlread.ReadAttributeValue()
-                                Options.ResultFormat = CType([Enum].ToObject(GetType(ResultFormat), Integer.Parse(xmlread.Value)), ResultFormat)
+                                Options.ResultFormat = CType(Integer.Parse(xmlread.Value), ResultFormat)
                                 xmlread.MoveToNextAttribute()
                                 xmlread.ReadAttributeValue()
-                                Options.AngleFormat = CType([Enum].ToObject(GetType(AngleFormat), Integer.Parse(xmlread.Value)), AngleFormat)
+                                Options.AngleFormat = CType(Integer.Parse(xmlread.Value), AngleFormat)
                                 xmlread.MoveToNextAttribute()
                                 xmlread.ReadAttributeValue()
                                 Options.CurrencyCat = xmlread.Value
@@ -215,7 +215,7 @@ Public Class Config
                 ' The field positions must match writeCategory; a line with fewer fields than its
                 ' type needs throws IndexOutOfRangeException.
                 Dim ns() As String = xmlr.ReadString.Split("|"c)
-                Dim newunit As New Unit(CType([Enum].ToObject(GetType(UnitType), Integer.Parse(ns(0))), UnitType), ns(2))
+                Dim newunit As New Unit(CType(Integer.Parse(ns(0)), UnitType), ns(2))
                 ' Any non-empty second field marks the unit as a date formula.
                 newunit.DateFormula = (ns(1) <> "")
                 If ns(3) <> "" Then
@@ -461,8 +461,8 @@ Public Class Category
                 Case UnitSortField.Type
                     ' Type order compares enum names as text, then names, so Constant sorts before
                     ' Conversion because "s" is less than "v".
-                    s1 = CType(CType(x, Unit).Type, System.Enum).ToString() + CType(x, Unit).Name.ToUpper
-                    s2 = CType(CType(y, Unit).Type, System.Enum).ToString() + CType(y, Unit).Name.ToUpper
+                    s1 = CType(x, Unit).Type.ToString() + CType(x, Unit).Name.ToUpper
+                    s2 = CType(y, Unit).Type.ToString() + CType(y, Unit).Name.ToUpper
                     If _ascending Then
                         If s1 > s2 Then Return 1
                         If s1 < s2 Then Return -1

@@ -102,7 +102,7 @@ Friend Module KeyboardEx
 
         ' The press is always followed by a release, so the key is not left held down.
         keybd_event(virtualKey, 0, cmd, 0)
-        keybd_event(virtualKey, 0, CType(KeyEventFlags.KEYEVENTF_KEYUP, Integer) Or cmd, 0)
+        keybd_event(virtualKey, 0, KeyEventFlags.KEYEVENTF_KEYUP Or cmd, 0)
 
     End Sub
 

@@ -601,11 +601,11 @@ Public Class frmMain
         If m_bolMemoryIn Then
             ' Keeps the four character "Mn: " label and replaces the value with the current result
             ' text.
-            CType(sender, System.Windows.Forms.MenuItem).Text = CType(sender, System.Windows.Forms.MenuItem).Text.Substring(0, 4) & m_infoBar.Text
+            popupMenu.Text = popupMenu.Text.Substring(0, 4) & m_infoBar.Text
         Else
             m_tbxDisplay.Focus()
             ' Display the memory in the textbox
-            DisplayInput(CType(sender, System.Windows.Forms.MenuItem).Text.Substring(4))
+            DisplayInput(popupMenu.Text.Substring(4))
         End If
     End Sub
 
@@ -615,7 +615,7 @@ Public Class frmMain
 
     Private Sub cmuUnits_Popup(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmuUnits.Popup
         ' Copy value is only available when the units view has a selected unit
-        cmuUnitsCopyValue.Enabled = If(m_lvwUnits.Focus AndAlso (m_lvwUnits.SelectedIndices.Count > 0), True, False)
+        cmuUnitsCopyValue.Enabled = m_lvwUnits.Focus AndAlso (m_lvwUnits.SelectedIndices.Count > 0)
         ' Editing and deleting a unit needs a selected unit
         cmuUnitsEdit.Enabled = m_lvwUnits.SelectedIndices.Count > 0
         cmuUnitsDelete.Enabled = cmuUnitsEdit.Enabled
@@ -932,7 +932,7 @@ Public Class frmMain
                 m_clickState.Button = m_buttons(intLoop)
 
                 ' Reverse the button state
-                m_clickState.Button.ClickState = DirectCast([Enum].ToObject(GetType(Button.State), (m_clickState.Button.ClickState + 1) Mod 2), Button.State)
+                m_clickState.Button.ClickState = CType((m_clickState.Button.ClickState + 1) Mod 2, Button.State)
 
                 ' Redraw the button
                 Dim G As Graphics = Graphics.FromImage(m_bmpBackground)
@@ -960,7 +960,7 @@ Public Class frmMain
                 m_clickState.WithinBounds = True
 
                 ' Reverse the button state
-                m_clickState.Button.ClickState = DirectCast([Enum].ToObject(GetType(Button.State), (m_clickState.Button.ClickState + 1) Mod 2), Button.State)
+                m_clickState.Button.ClickState = CType((m_clickState.Button.ClickState + 1) Mod 2, Button.State)
 
                 ' Redraw the button
                 Dim G As Graphics = Graphics.FromImage(m_bmpBackground)
@@ -973,7 +973,7 @@ Public Class frmMain
                 G.Dispose()
             ElseIf Not m_clickState.Button.Bounds.Contains(e.X, e.Y) AndAlso m_clickState.WithinBounds Then
                 ' Reverse the button state
-                m_clickState.Button.ClickState = DirectCast([Enum].ToObject(GetType(Button.State), (m_clickState.Button.ClickState + 1) Mod 2), Button.State)
+                m_clickState.Button.ClickState = CType((m_clickState.Button.ClickState + 1) Mod 2, Button.State)
 
                 ' Set click within bounds
                 m_clickState.WithinBounds = False
@@ -1000,7 +1000,7 @@ Public Class frmMain
             ' The button's function runs only if the release happens inside its bounds.
             If m_clickState.WithinBounds Then
                 ' Reverse the button state
-                m_clickState.Button.ClickState = DirectCast([Enum].ToObject(GetType(Button.State), (m_clickState.Button.ClickState + 1) Mod 2), Button.State)
+                m_clickState.Button.ClickState = CType((m_clickState.Button.ClickState + 1) Mod 2, Button.State)
 
                 ' Redraw the button
                 Dim G As Graphics = Graphics.FromImage(m_bmpBackground)

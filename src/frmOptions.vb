@@ -75,9 +75,9 @@ Public Class frmOptions
 
         ' The combo item order must match the enum values, since the selected index is converted
         ' straight to the enum.
-        modGlobal.Options.ResultFormat = CType([Enum].ToObject(GetType(modGlobal.ResultFormat), cbxNumberFormat.SelectedIndex), modGlobal.ResultFormat)
+        modGlobal.Options.ResultFormat = CType(cbxNumberFormat.SelectedIndex, modGlobal.ResultFormat)
         modGlobal.Options.DecimalPlaces = Convert.ToInt32(nudDecimalPlaces.Value)
-        modGlobal.Options.AngleFormat = CType([Enum].ToObject(GetType(modGlobal.AngleFormat), cbxAngleFormat.SelectedIndex), modGlobal.AngleFormat)
+        modGlobal.Options.AngleFormat = CType(cbxAngleFormat.SelectedIndex, modGlobal.AngleFormat)
 
         inpMain.Enabled = False
     End Sub
@@ -122,10 +122,10 @@ Public Class frmOptions
         ' Setting Checked in code raises no CheckStateChanged here, so the layout controls are set now.
         ckbUseLayoutFile_CheckStateChanged(Nothing, Nothing)
 
-        cbxNumberFormat.SelectedIndex = CType(modGlobal.Options.ResultFormat, Integer)
+        cbxNumberFormat.SelectedIndex = modGlobal.Options.ResultFormat
         nudDecimalPlaces.Value = modGlobal.Options.DecimalPlaces
 
-        cbxAngleFormat.SelectedIndex = CType(modGlobal.Options.AngleFormat, Integer)
+        cbxAngleFormat.SelectedIndex = modGlobal.Options.AngleFormat
     End Sub
 
     Private Sub ckbUseLayoutFile_CheckStateChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ckbUseLayoutFile.CheckStateChanged

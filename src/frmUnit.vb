@@ -589,7 +589,7 @@ Public Class frmUnit
                 iPage += 1
                 Me.SetUnitExpressionText()
             Case 4
-                Select Case CType(EnumParse(cbxType.SelectedItem.ToString, GetType(UnitType)), UnitType)
+                Select Case CType(cbxType.SelectedItem, UnitType)
                     Case UnitType.Constant
                         If tbxExpression1.Text.IndexOf("["c) <> -1 Then
                             MsgBox("Constant units cannot contain references to other units.", MsgBoxStyle.Exclamation)
@@ -658,7 +658,7 @@ Public Class frmUnit
     ''' unit are set by ckbIsFormula_CheckStateChanged.
     ''' </summary>
     Private Sub SetUnitExpressionText()
-        Select Case CType(EnumParse(cbxType.SelectedItem.ToString, GetType(UnitType)), UnitType)
+        Select Case CType(cbxType.SelectedItem, UnitType)
             Case UnitType.Conversion
                 If bInitialValue Then
                     sExpressionPromt = "Enter initial value for the base unit"
