@@ -34,8 +34,7 @@ Friend Module modGlobal
     SHGetSpecialFolderPath(0, dummy, SpecialFolder.CSIDL_PERSONAL, False)
     Dim index As Integer = dummy.IndexOf(ControlChars.NullChar)
 
-    ' "> +-1" is simply "> -1", so the string is cut whenever a null exists, even at position 0.
-    If index > +-1 Then dummy = dummy.Substring(0, index)
+    If index > -1 Then dummy = dummy.Substring(0, index)
 
     Return dummy
   End Function

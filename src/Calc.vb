@@ -388,7 +388,7 @@ Public Class Calc
             values = ParameterValues(1)
             values(0) -= Int(values(0))
             If values(0) <> 0 Then
-              x = (86400 * values(0)) Mod 60
+              x = (SECONDS_PER_DAY * values(0)) Mod 60
             Else
               x = 0
             End If
@@ -403,7 +403,7 @@ Public Class Calc
               Dim l As Integer
               ' Example: TIMESERIAL(12,15,0) is 0.5104...; times 86400 it is 44100 seconds, minus
               ' 12 full hours leaves 900, which is minute 15.
-              l = CInt(86400 * values(0))
+              l = CInt(SECONDS_PER_DAY * values(0))
               x = Int((l - Int(l / 3600.0) * 3600.0) / 60.0)
             Else
               x = 0
@@ -419,7 +419,7 @@ Public Class Calc
             dX -= Int(dX)
             If dX <> 0 Then
               ' Example: a fraction of 0.75 is 64800 seconds, which is hour 18.
-              x = Int(86400 * dX / 3600)
+              x = Int(SECONDS_PER_DAY * dX / 3600)
             Else
               x = 0
             End If
@@ -429,20 +429,19 @@ Public Class Calc
         Case "DAY"
           If _index < _expression.Length AndAlso _expression.Chars(_index) = "(" Then
             values = ParameterValues(1)
-            ' 864000000000 ticks of 100 ns make one day, so this turns the whole-day part back
-            ' into a Date.
-            Dim d As New Date(Convert.ToInt32(Int(values(0))) * 864000000000L)
+            ' Whole days times the ticks in a day turn the whole-day part back into a Date.
+            Dim d As New Date(Convert.ToInt32(Int(values(0))) * TimeSpan.TicksPerDay)
             x = d.Day
             d = Nothing
           Else
             x = Now.Day
           End If
         Case "DATE"
-          x = Fix(Now.Ticks / &HC92A69C000)
+          x = Fix(Now.Ticks / TimeSpan.TicksPerDay)
         Case "MONTH"
           If _index < _expression.Length AndAlso _expression.Chars(_index) = "(" Then
             values = ParameterValues(1)
-            Dim d As New Date(Convert.ToInt32(Int(values(0))) * 864000000000L)
+            Dim d As New Date(Convert.ToInt32(Int(values(0))) * TimeSpan.TicksPerDay)
             x = d.Month
             d = Nothing
           Else
@@ -452,7 +451,7 @@ Public Class Calc
           With Now
             ' Date values are day counts plus a fraction of a day, so noon on a given day adds
             ' 0.5.
-            x = Int(.Ticks / &HC92A69C000) + (.Hour * 3600 + .Minute * 60 + .Second) / SECONDS_PER_DAY
+            x = Int(.Ticks / TimeSpan.TicksPerDay) + (.Hour * 3600 + .Minute * 60 + .Second) / SECONDS_PER_DAY
           End With
         Case "TIME"
           With Now
@@ -461,7 +460,7 @@ Public Class Calc
         Case "YEAR"
           If _index < _expression.Length AndAlso _expression.Chars(_index) = "(" Then
             values = ParameterValues(1)
-            Dim d As New Date(Convert.ToInt32(Int(values(0))) * 864000000000L)
+            Dim d As New Date(Convert.ToInt32(Int(values(0))) * TimeSpan.TicksPerDay)
             x = d.Year
             d = Nothing
           Else
@@ -473,7 +472,7 @@ Public Class Calc
           topValues = New Integer() {1, 9999, 1, 12, 1, 31}
           values = ParameterValues(3, topValues)
           Try
-            x = New Date(Convert.ToInt32(values(0)), Convert.ToInt32(values(1)), Convert.ToInt32(values(2))).Ticks \ 864000000000L
+            x = New Date(Convert.ToInt32(values(0)), Convert.ToInt32(values(1)), Convert.ToInt32(values(2))).Ticks \ TimeSpan.TicksPerDay
           Catch e As Exception
             Throw New CalcExpressionException(e.Message, _index - 1, 0)
           End Try

@@ -59,7 +59,7 @@ Public Class OwnerInformation
             RegCloseKey(hOpenKey)
             Dim index As Integer = s.IndexOf(ControlChars.NullChar)
 
-            If index > +-1 Then s = s.Substring(0, index)
+            If index > -1 Then s = s.Substring(0, index)
 
             Return s
         End If

@@ -189,8 +189,8 @@ Friend Module ClipboardEx
     Public Function TextBoxCanUndo() As Boolean
         Try
             Dim hwnd As IntPtr = GetFocus()
-            ' 198 is EM_CANUNDO (&HC6); a nonzero reply means the control can undo.
-            Return (SendMessage(hwnd, 198, 0, 0) <> System.IntPtr.Zero)
+            ' A nonzero reply means the control can undo.
+            Return (SendMessage(hwnd, EM_CANUNDO, 0, 0) <> System.IntPtr.Zero)
         Catch ex As Exception
             Return False
         End Try

@@ -82,8 +82,8 @@ Public Class frmCategory
 	''' </summary>
 	Private Sub frmCategory_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 		' Set at load so these limits of 20 and 225 replace the designer's 30 and 255.
-		Me.tbxName.MaxLength = 20
-		Me.tbxInformation.MaxLength = 225
+		Me.tbxName.MaxLength = Category.NAME_LENGTH_MAX
+		Me.tbxInformation.MaxLength = Category.INFO_LENGTH_MAX
 
 		' The caller fills tbxName before showing the form to edit, so an empty name means a new
 		' category and a prefilled one means editing.

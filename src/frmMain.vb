@@ -1219,7 +1219,7 @@ Public Class frmMain
                 ' with precision 2 gives "0.00", which parses to 0, so "G3" shows "0.0004". And
                 ' 12345678.5 with precision 4 gives "12345678.5000" or longer, so "G5" shows
                 ' "1.2346E+07".
-                If strResult.Length > 11 OrElse Double.Parse(strResult, NFI) = 0 Then
+                If strResult.Length > [Const].LISTVIEW_VALUE_MAX_CHARS OrElse Double.Parse(strResult, NFI) = 0 Then
                     dblResult = .Value
                     strResult = dblResult.ToString("G" & (.Precision + 1), NFI)
                 End If
@@ -1419,7 +1419,7 @@ Public Class frmMain
                     Exit Sub
                 Case "[DEL]"
                     ' Clear the last key press or erase the selected text
-                    KeyboardEx.SendKey(Convert.ToByte(8))
+                    KeyboardEx.SendKey(CByte(Windows.Forms.Keys.Back))
                     Exit Sub
                 Case "[ENTER]"
                     ' Execute the expression and display the result

@@ -50,7 +50,7 @@ Public Class RuleTests
         Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("th-TH")
         Try
-            Assert.Equal(CDbl(New Date(2024, 3, 1).Ticks \ 864000000000L), Evaluate("dateserial(2024,3,1)"))
+            Assert.Equal(CDbl(New Date(2024, 3, 1).Ticks \ TimeSpan.TicksPerDay), Evaluate("dateserial(2024,3,1)"))
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = culture
         End Try
