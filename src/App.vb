@@ -30,13 +30,13 @@ Friend Module modGlobal
   ''' 255-space buffer. If no null appears, all 255 spaces are returned.
   ''' </summary>
   Private Function GetSpecialFolder_MyDocuments() As String
-    Dim dummy As New String(" "c, 255)
-    SHGetSpecialFolderPath(0, dummy, SpecialFolder.CSIDL_PERSONAL, False)
-    Dim index As Integer = dummy.IndexOf(ControlChars.NullChar)
+    Dim folder As New String(" "c, 255)
+    SHGetSpecialFolderPath(0, folder, SpecialFolder.CSIDL_PERSONAL, False)
+    Dim index As Integer = folder.IndexOf(ControlChars.NullChar)
 
-    If index > -1 Then dummy = dummy.Substring(0, index)
+    If index > -1 Then folder = folder.Substring(0, index)
 
-    Return dummy
+    Return folder
   End Function
 
 #End Region 

@@ -59,9 +59,9 @@ Public Class Config
     Private Const defMemoryWidth As Integer = 200
     Private Const XML_VERSION_TAG As String = "<?xml version=""1.0"" encoding=""utf-8""?>"
 
-    Private static_categories As Categories
-    Private static_memories() As String = New String(7) {} '8 memories
-    Private static_ViewColumnWidths() As String = New String(2) {} 'Memory Window column widths
+    Private _categories As Categories
+    Private _memories() As String = New String(7) {} '8 memories
+    Private _unitsViewColumnWidths() As String = New String(2) {} 'units view column widths
     Private Shared ConfigFile As String = System.IO.Path.Combine([Const].STARTUP_PATH, [Const].APP_NAME & ".config")
 
     Public Sub New()
@@ -71,7 +71,7 @@ Public Class Config
 #Region "Load CALConvert.config"
 
     Public Sub LoadCategories(ByVal useDefault As Boolean)
-        static_categories = New Categories()
+        _categories = New Categories()
         Dim xmlread As XmlTextReader
         ' The embedded resource is used when defaults are requested or when no config file exists.
         If Not useDefault AndAlso System.IO.File.Exists(ConfigFile) Then '=> default resource
@@ -90,7 +90,7 @@ Public Class Config
                 If xmlread.NodeType = XmlNodeType.Element Then
                     Select Case xmlread.Name
                         Case "category"
-                            static_categories.Add(readCategory(xmlread))
+                            _categories.Add(readCategory(xmlread))
                     End Select
                 End If
             Loop
@@ -145,10 +145,10 @@ Public Class Config
                                 xmlread.ReadAttributeValue()
                                 ' Attributes are read by position, not by name, so their order
                                 ' must stay the same as the order SaveConfigFile writes.
-                                static_memories = xmlread.Value.Split("|"c)
+                                _memories = xmlread.Value.Split("|"c)
                                 xmlread.MoveToNextAttribute()
                                 xmlread.ReadAttributeValue()
-                                static_ViewColumnWidths = xmlread.Value.Split("|"c)
+                                _unitsViewColumnWidths = xmlread.Value.Split("|"c)
                         End Select
                     End If
                 Loop
@@ -157,8 +157,8 @@ Public Class Config
                 ' and the options are read again from the embedded default. Options assigned
                 ' before the failure keep their values until they are overwritten.
                 doLoop = False
-                If static_categories IsNot Nothing Then
-                    static_categories.Clear()
+                If _categories IsNot Nothing Then
+                    _categories.Clear()
                 End If
             Finally
                 xmlread.Close()
@@ -245,10 +245,10 @@ Public Class Config
 
     Public Property Categories() As Categories
         Get
-            Return static_categories
+            Return _categories
         End Get
         Set(ByVal Value As Categories)
-            static_categories = Value
+            _categories = Value
         End Set
     End Property
 
@@ -334,13 +334,13 @@ Public Class Config
 
     Default Public ReadOnly Property Memories(ByVal index As Integer) As String
         Get
-            Return static_memories(index)
+            Return _memories(index)
         End Get
     End Property
 
     Public ReadOnly Property UnitsViewColumnWidths(ByVal index As Integer) As Integer
         Get
-            Return Integer.Parse(static_ViewColumnWidths(index))
+            Return Integer.Parse(_unitsViewColumnWidths(index))
         End Get
     End Property
 

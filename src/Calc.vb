@@ -12,7 +12,7 @@ Public Class Calc
 
   Public Const OPERATORS As String = "+-/÷\*^!<>=%"
   Private _expression As String
-  Private _localeMark As Char = ","c
+  Private _listSeparator As Char = ","c
   Private _index As Integer = 0
   ''' <summary>
   ''' Case-insensitive, as the expression is upper-cased before names are looked up.
@@ -29,8 +29,8 @@ Public Class Calc
   Private Const DEGRAD As Double = 0.01745329252
   Private Const GRADFACT As Double = 63.6619772368
   Private Const SECONDS_PER_DAY As Integer = 86400
-  Private Const CULTURE_NEUTRAL_LOCALE_MARK As Char = ","c
-  Private Const CULTURE_NEUTRAL_FIELD_SEPARATOR_MARK As Char = "."c
+  Private Const CULTURE_NEUTRAL_LIST_SEPARATOR As Char = ","c
+  Private Const CULTURE_NEUTRAL_DECIMAL_MARK As Char = "."c
 
   Public Property Symbols() As HybridDictionary
     Get
@@ -314,7 +314,7 @@ Public Class Calc
           End If
         End If
       Case Else
-        If Char.IsDigit(_expression.Chars(_index)) OrElse _expression.Chars(_index) = CULTURE_NEUTRAL_FIELD_SEPARATOR_MARK Then
+        If Char.IsDigit(_expression.Chars(_index)) OrElse _expression.Chars(_index) = CULTURE_NEUTRAL_DECIMAL_MARK Then
           ' number
           x = NumberValue()
         ElseIf Char.IsLetter(_expression.Chars(_index)) Then
@@ -342,9 +342,9 @@ Public Class Calc
       If Char.IsDigit(_expression.Chars(_index)) Then
         num &= _expression.Chars(_index)
         _index += 1
-      ElseIf _expression.Chars(_index) = CULTURE_NEUTRAL_FIELD_SEPARATOR_MARK Then
+      ElseIf _expression.Chars(_index) = CULTURE_NEUTRAL_DECIMAL_MARK Then
         If dotfound Then Throw New CalcExpressionException("Invalid number format", _index - num.Length, num.Length + 1)
-        num &= CULTURE_NEUTRAL_FIELD_SEPARATOR_MARK
+        num &= CULTURE_NEUTRAL_DECIMAL_MARK
         dotfound = True
         _index += 1
       ElseIf _expression.Chars(_index) = "E"c Then
@@ -365,7 +365,7 @@ Public Class Calc
       End If
     Loop
 
-    If num = CULTURE_NEUTRAL_FIELD_SEPARATOR_MARK OrElse "E+-".IndexOf(num.Chars(num.Length - 1)) > -1 Then Throw New CalcExpressionException("Invalid number format", _index - num.Length, num.Length + 1)
+    If num = CULTURE_NEUTRAL_DECIMAL_MARK OrElse "E+-".IndexOf(num.Chars(num.Length - 1)) > -1 Then Throw New CalcExpressionException("Invalid number format", _index - num.Length, num.Length + 1)
     Return Double.Parse(num, NFI)
 
   End Function
@@ -670,10 +670,10 @@ Public Class Calc
     values(0) = AndOrXor()
     Dim l As Integer
     For l = 1 To numParameters - 1
-      If _index + 1 < _expression.Length AndAlso _expression.Chars(_index) = CULTURE_NEUTRAL_LOCALE_MARK Then
+      If _index + 1 < _expression.Length AndAlso _expression.Chars(_index) = CULTURE_NEUTRAL_LIST_SEPARATOR Then
         _index += 1
       Else
-        Throw New CalcExpressionException("Missing '" & _localeMark & "'", _index - 1, 0)
+        Throw New CalcExpressionException("Missing '" & _listSeparator & "'", _index - 1, 0)
       End If
       parameterindex(l) = _index
       values(l) = AndOrXor()

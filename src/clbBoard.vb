@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On 
 Imports System.Runtime.InteropServices
 
-'This module is for handling clbay board data.
+'This module is for handling clipboard data.
 'Probably this functionality will be built into the framework in the future.
 Friend Module ClipboardEx
 
@@ -32,21 +32,21 @@ Friend Module ClipboardEx
 
     '*** Private clipboard constants, functions, and allocation/deallocation code.
 
-    'These functions all work with *file handles* to the clbay board file.
+    'These functions all work with *file handles* to the clipboard file.
     'More accurately, this is an anonomous file handle, which is nonsense to
-    'anyone other than clbay board management code.
+    'anyone other than clipboard management code.
     Private Declare Function OpenClipboard Lib "Coredll" (ByVal hWndNewOwner As IntPtr) As Boolean
     Private Declare Function CloseClipboard Lib "Coredll" () As Boolean
     Private Declare Function EmptyClipboard Lib "Coredll" () As Boolean
 
-    'Returns true if the requested data is present in the clbay board. I wish
+    'Returns true if the requested data is present in the clipboard. I wish
     'the name was IsDataFormatAvailable.
     Private Declare Function IsClipboardFormatAvailable Lib "Coredll" (ByVal format As Integer) As Boolean
 
-    'Gets a hMem to a buffer containing clbay board data on success, zero on failure.
+    'Gets a hMem to a buffer containing clipboard data on success, zero on failure.
     Private Declare Function GetClipboardData Lib "Coredll" (ByVal format As Integer) As IntPtr
 
-    'Returns the seq number of the clbay board data on success, zero on failure.
+    'Returns the seq number of the clipboard data on success, zero on failure.
     Private Declare Function SetClipboardData Lib "Coredll" (ByVal format As Integer, ByVal hMem As IntPtr) As IntPtr
 
     'Returns a global handle to the allocated spaces
@@ -55,7 +55,7 @@ Friend Module ClipboardEx
     'Always returns the pass handle.
     Private Declare Function LocalFree Lib "Coredll" (ByVal hMem As IntPtr) As IntPtr
 
-    'returns true if the clbay board contains data the system can convert to "hDataFormat".
+    'returns true if the clipboard contains data the system can convert to "hDataFormat".
     Public ReadOnly Property IsDataAvailable() As Boolean
         Get
             ' Only Unicode text is checked for; other formats count as no data.
@@ -85,13 +85,13 @@ Friend Module ClipboardEx
         'Copy the string to the allocated memory.
         Marshal.Copy(strText.ToCharArray(), 0, hMem, strText.Length)
 
-        'Clear all previous content from the clbay board.
+        'Clear all previous content from the clipboard.
         EmptyClipboard()
 
         'Call SetClipboardData.
         Dim hData As IntPtr = SetClipboardData(CF_UNICODETEXT, hMem)
 
-        'Close the clbay board.
+        'Close the clipboard.
         CloseClipboard()
 
         'Free the memory only when the clipboard did not take it: once taken, the clipboard owns it.
@@ -101,7 +101,7 @@ Friend Module ClipboardEx
         Return True
     End Function
 
-    'Gets clbay board data in hData.
+    'Gets clipboard data in hData.
     Public Function GetData() As String
         'Check the CF_UNICODETEXT format.
         If Not IsDataAvailable Then
@@ -110,7 +110,7 @@ Friend Module ClipboardEx
             Return Nothing
         End If
 
-        'Open the clbay board.
+        'Open the clipboard.
         If OpenClipboard(System.IntPtr.Zero) = False Then
             ' Nothing is also returned when another window holds the clipboard open.
             Return Nothing

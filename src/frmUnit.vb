@@ -205,29 +205,29 @@ Public Class frmUnit
                     Variables.Add(units.Name)
             End Select
         Next
-        Dim Array As New ArrayList
+        Dim names As New ArrayList
         ' Which unit types can be referenced: Variable takes constants, Conversion takes constants
         ' and variables, Result takes everything but results. Constant takes none, so its list
         ' stays empty.
         Select Case CType(cbxType.SelectedItem, UnitType)
             Case UnitType.Variable
-                Array.AddRange(Constants)
+                names.AddRange(Constants)
             Case UnitType.Conversion, UnitType.ConversionFormula
-                Array.AddRange(Constants)
-                Array.AddRange(Variables)
+                names.AddRange(Constants)
+                names.AddRange(Variables)
             Case UnitType.Result
-                Array.AddRange(Constants)
-                Array.AddRange(Variables)
-                Array.AddRange(Conversions)
+                names.AddRange(Constants)
+                names.AddRange(Variables)
+                names.AddRange(Conversions)
         End Select
-        If Array.Count = 0 Then
+        If names.Count = 0 Then
             MsgBox("There are no units available to insert.", MsgBoxStyle.Exclamation)
             oTextBox.Focus()
             Return
         End If
-        Array.Sort()
+        names.Sort()
         Dim unitName As String
-        For Each unitName In Array
+        For Each unitName In names
             lvwInsertItems.Items.Add(New ListViewItem(unitName))
         Next
         pnlInsert.Visible = True
@@ -252,7 +252,7 @@ Public Class frmUnit
 
     Private Sub frmUnit_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         pbxHelp.Image = New Bitmap(System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("CALConvert.Help.png"))
-        Dim Page1Expessions As String = Nothing
+        Dim requiredIn As String = Nothing
         If mActualUnit IsNot Nothing Then
             lblPageTitle.Text = "Edit Unit (1/6)"
             lblPanelTitle.Text = "Select category for unit"
@@ -260,7 +260,7 @@ Public Class frmUnit
             ' Must run against the caller's categories before they are cloned and the unit is
             ' removed; any text returned names formulas that need this unit, which locks its
             ' category and type.
-            Page1Expessions = CheckIfUnitIsUsed(Me.oCategories.Item(Me.mCurrentCategory), oCategories.Item(Me.mCurrentCategory).IndexOf(mActualUnit.Name))
+            requiredIn = CheckIfUnitIsUsed(Me.oCategories.Item(Me.mCurrentCategory), oCategories.Item(Me.mCurrentCategory).IndexOf(mActualUnit.Name))
             ' Works on a clone from here on, so the caller's categories are untouched if the
             ' dialog is cancelled.
             Me.oCategories = oCategories.Clone
@@ -298,9 +298,9 @@ Public Class frmUnit
 
         ' In VB a string compared with Nothing is treated as "", so an empty result also counts as
         ' the unit being unused.
-        If Page1Expessions <> Nothing Then
+        If requiredIn <> Nothing Then
             lblCategory.Size = New Size(224, 50)
-            lblCategory.Text = "Option to change category is not available for " & mActualUnit.Name & " because it is required in " & Page1Expessions & "."
+            lblCategory.Text = "Option to change category is not available for " & mActualUnit.Name & " because it is required in " & requiredIn & "."
         Else
             lblCategory.Text = "Category:"
             lbxCategory.Visible = True
@@ -355,9 +355,9 @@ Public Class frmUnit
         cbxConvertFrom.Parent = pnlType
         cbxConvertFrom.BringToFront()
 
-        If Page1Expessions <> Nothing Then
+        If requiredIn <> Nothing Then
             lblDescription.Bounds = New System.Drawing.Rectangle(4, 10, 232, 50)
-            lblDescription.Text = "Option to change unit type is not available for this unit because it is required in " & Page1Expessions & "."
+            lblDescription.Text = "Option to change unit type is not available for this unit because it is required in " & requiredIn & "."
             cbxType.Visible = False
             lblConvertUsing.Visible = False
             cbxConvertFrom.Visible = False
@@ -520,15 +520,15 @@ Public Class frmUnit
             Case 2
                 Dim oUnit As Unit
                 Dim j As Integer
-                Dim usedUnits As String
+                Dim invalidChars As String
                 ' Unit names are embedded in formulas as [name], so characters with a meaning in
                 ' formulas are not allowed.
                 If tbxName.Text.IndexOfAny(FORMULA_CHARS) > -1 Then
                     Dim i As Integer
                     For i = 0 To FORMULA_CHARS.Length - 1
-                        usedUnits &= FORMULA_CHARS(i)
+                        invalidChars &= FORMULA_CHARS(i)
                     Next i
-                    MsgBox("Unit name cannot contain '" & usedUnits & "'.", MsgBoxStyle.Exclamation, "Invalid Unit Name")
+                    MsgBox("Unit name cannot contain '" & invalidChars & "'.", MsgBoxStyle.Exclamation, "Invalid Unit Name")
                     Exit Sub
                 End If
                 If oCategories.Item(lbxCategory.SelectedIndex).IndexOf(tbxName.Text) > -1 Then
@@ -748,21 +748,21 @@ Public Class frmUnit
     End Sub
 
     Private Function ValidateExpressions() As Boolean
-        Dim lowerBound As Integer
+        Dim upperBound As Integer
         Dim formulas(1) As String
         formulas(0) = ""
         formulas(1) = ""
         If ckbIsFormula.Visible AndAlso ckbIsFormula.Checked Then
-            lowerBound = 1
+            upperBound = 1
             formulas(0) = asFormulas(0).ToUpper
             formulas(1) = asFormulas(1).ToUpper
         Else
-            lowerBound = 0
+            upperBound = 0
             formulas(0) = tbxExpression1.Text.ToUpper
         End If
         Dim i As Integer
         ' Checks formulas(0) always, and formulas(1) only in formula mode.
-        For i = 0 To lowerBound
+        For i = 0 To upperBound
             If formulas(i).IndexOf("["c) <> -1 Then
                 ' Captures the text between brackets. For example, "[FOOT]*12" yields "FOOT".
                 Dim oRegex As New Regex("\[([^\]]*)\]")
