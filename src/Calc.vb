@@ -430,9 +430,7 @@ Public Class Calc
           If _index < _expression.Length AndAlso _expression.Chars(_index) = "(" Then
             values = ParameterValues(1)
             ' Whole days times the ticks in a day turn the whole-day part back into a Date.
-            Dim d As New Date(Convert.ToInt32(Int(values(0))) * TimeSpan.TicksPerDay)
-            x = d.Day
-            d = Nothing
+            x = New Date(Convert.ToInt32(Int(values(0))) * TimeSpan.TicksPerDay).Day
           Else
             x = Now.Day
           End If
@@ -441,9 +439,7 @@ Public Class Calc
         Case "MONTH"
           If _index < _expression.Length AndAlso _expression.Chars(_index) = "(" Then
             values = ParameterValues(1)
-            Dim d As New Date(Convert.ToInt32(Int(values(0))) * TimeSpan.TicksPerDay)
-            x = d.Month
-            d = Nothing
+            x = New Date(Convert.ToInt32(Int(values(0))) * TimeSpan.TicksPerDay).Month
           Else
             x = Now.Month
           End If
@@ -460,9 +456,7 @@ Public Class Calc
         Case "YEAR"
           If _index < _expression.Length AndAlso _expression.Chars(_index) = "(" Then
             values = ParameterValues(1)
-            Dim d As New Date(Convert.ToInt32(Int(values(0))) * TimeSpan.TicksPerDay)
-            x = d.Year
-            d = Nothing
+            x = New Date(Convert.ToInt32(Int(values(0))) * TimeSpan.TicksPerDay).Year
           Else
             x = Now.Year
           End If
@@ -581,9 +575,7 @@ Public Class Calc
           values = ParameterValues(1)
           x = Math.Log10(values(0))
         Case "RND"
-          Dim r As Random = _random
-          x = r.NextDouble
-          r = Nothing
+          x = _random.NextDouble
         Case "ROUND"
           values = ParameterValues(1)
           ' Math.Round rounds halves to even: ROUND(2.5) is 2.

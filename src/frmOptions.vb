@@ -21,8 +21,6 @@ Public Class frmOptions
 
     Public Sub New(ByVal categories As CALConvert.Categories)
         Me.New()
-
-        Dim x As Integer = 0
     End Sub
 
     Private Sub btnReset_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnReset.Click
