@@ -639,7 +639,7 @@ Public Class Category
                 End If
                 ' The string overload matches by name, ignoring case; if no unit has that name,
                 ' Item(-1) throws.
-                u = CType(category.Item(category.IndexOf(update.ConvertFrom)), Unit)
+                u = category.Item(category.IndexOf(update.ConvertFrom))
                 ' A Unit argument picks the object overload, which finds this exact entry.
                 category.RemoveAt(category.IndexOf(update))
                 update = u
@@ -653,7 +653,7 @@ Public Class Category
             ' unit is set.
             If baseUnit <> Nothing Then
                 i = category.IndexOf(baseUnit)
-                u = CType(category.Item(i), Unit)
+                u = category.Item(i)
                 calc.Symbols.Add(u.Name, u.Value)
                 updated.Add(u)
                 category.RemoveAt(i)
@@ -670,7 +670,7 @@ Public Class Category
             ' Each pass places the units whose source is already in the symbol table, so chains of
             ' any depth resolve over repeated passes.
             For i = category.Count - 1 To 0 Step -1
-                u = CType(category.Item(i), Unit)
+                u = category.Item(i)
                 If calc.Symbols.Contains(u.ConvertFrom) Then
                     If u.Type = UnitType.Conversion Then
                         If u.FactorHasTokens Then
