@@ -45,28 +45,6 @@ Friend Module modGlobal
   Public NFI As New NumberFormatInfo
   Public BFR As Integer = 0
 
-#Region " Enum e funzioni di supporto"
-
-
-  ''' <summary>
-  ''' Looks up a public field by exact, case-sensitive name on any type, not only enums. An unknown
-  ''' name returns Nothing instead of throwing, so callers must test for Nothing.
-  ''' </summary>
-  Public Function EnumParse(ByVal enumName As String, ByVal type As Type) As Object
-    Dim fi As FieldInfo = type.GetField(enumName, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.Static)
-
-    ' Try to get the enum value based on the name.
-    If Not (fi Is Nothing) Then
-      Return fi.GetValue(Nothing)
-    Else
-      Return Nothing
-    End If
-  End Function 'EnumParse()
-
-
-#End Region
-
-
   Public Enum AngleFormat
     Degree
     Radian
