@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Globalization
 Imports System.IO
 Imports System.Runtime.InteropServices
